@@ -18,7 +18,7 @@ Partial Public NotInheritable Class DS4Core
     ''' While this is True, _Connetti never logs in to the board and never sends the default
     ''' configuration. It only hooks the picture box events and clears the wait state.
     ''' </summary>
-    Private DebugNoBoard As Boolean = True
+    Private DebugNoBoard As Boolean = False
     Private DebugNoRemoteTCP As Boolean = False
 
 
@@ -55,65 +55,65 @@ Partial Public NotInheritable Class DS4Core
 
 #Region "Eventi"
     'Evento che si scatena quendo la connessione è attiva o disattiva
-    Public Event ConnectionEvent(ByVal state As Boolean)
+    Public Event ConnectionEvent As ConnectionEventEventHandler
 
     'Evento che si scatena quando bisogna mandare in stato di Wait l'interfaccia grafica
-    Public Event Wait(ByVal Msg As String, ByVal StyleProgBar As ProgressBarStyle, ByRef status As Double)
+    Public Event Wait As WaitEventHandler
 
     'Evento che si scatena quando finisce lo stato di wait, quindi può eventulamente sbloccare un form che era in attesa
-    Public Event FinishWait()
+    Public Event FinishWait As FinishWaitEventHandler
 
     'EventoChe si scatena quando è stato creato un nuvo JOB
-    Public Event NewJOB()
+    Public Event NewJOB As NewJOBEventHandler
 
     'Evento che si scatena quando viene caricato un JOB da file
-    Public Event CaricatoJOB()
+    Public Event CaricatoJOB As CaricatoJOBEventHandler
 
     'Evento che si scatena quando un JOB viene salvato su file
-    Public Event SalvatoJOB()
+    Public Event SalvatoJOB As SalvatoJOBEventHandler
 
     'Evento che si scatena quando avviene cambiamenti nella lista degli oggetti
-    Public Event ModificataListaOggetti()
+    Public Event ModificataListaOggetti As ModificataListaOggettiEventHandler
 
     'Evento che si scatena quando avviene cambiamenti nella lista dei layer
-    Public Event ModificataListaLayer()
+    Public Event ModificataListaLayer As ModificataListaLayerEventHandler
 
     'Evento che si scatena quando cambia l'oggetto selezionato
-    Public Event ModificatoObjSel()
+    Public Event ModificatoObjSel As ModificatoObjSelEventHandler
 
     'Evento che si scatena quando viene modificata la posizione x dell'oggetto selezionato
-    Public Event ModificataPosizioneX()
+    Public Event ModificataPosizioneX As ModificataPosizioneXEventHandler
 
     'Evento che si scatena quando viene modificata la posizione y dell'oggetto selezionato
-    Public Event ModificataPosizioneY()
+    Public Event ModificataPosizioneY As ModificataPosizioneYEventHandler
 
     'Evento che si scatena quando viene modificata la posizione z dell'oggetto selezionato
-    Public Event ModificataPosizioneZ()
+    Public Event ModificataPosizioneZ As ModificataPosizioneZEventHandler
 
     'Evento che si scatena quando viene modificata l'altezza dell'oggetto selezionato
-    Public Event ModificataAltezza()
+    Public Event ModificataAltezza As ModificataAltezzaEventHandler
 
     'Evento che si scatena quando viene modificata la larghezza dell'oggetto selezionato
-    Public Event ModificataLarghezza()
+    Public Event ModificataLarghezza As ModificataLarghezzaEventHandler
 
     'Evento che si scatena quando viene modificata l'angolo di rotazione dell'oggetto selezionato
-    Public Event ModificataRotazione()
+    Public Event ModificataRotazione As ModificataRotazioneEventHandler
 
     'Evento che si scatena quando vengono modificate le ripetizioni dell'oggetto selezionato
-    Public Event ModificateRipetizioni()
+    Public Event ModificateRipetizioni As ModificateRipetizioniEventHandler
 
     'Evento che si scatena quando lo stato busy dell'oggetto DS4Core cambia
-    Public Event CambiatoStatoBusy(ByVal newstate As Boolean)
+    Public Event CambiatoStatoBusy As CambiatoStatoBusyEventHandler
 
     'Evento che si scatena quando lo stato busy dell'oggetto DS4Core cambia, e restituisce l'ultimo tempo di esecuzione 
     'in millisecondi
-    Public Event UltimoTempoEsecuzione(ByVal t As Double)
+    Public Event UltimoTempoEsecuzione As UltimoTempoEsecuzioneEventHandler
 
     'Evento che comunica che una delle condizione di interlock è intervenuta sulla sorgente laser
-    Public Event InterlockIntervenuto()
+    Public Event InterlockIntervenuto As InterlockIntervenutoEventHandler
 
     'Evento che comunica che è intervenuto un abort
-    Public Event AbortIntervenuto()
+    Public Event AbortIntervenuto As AbortIntervenutoEventHandler
 
 #End Region
 

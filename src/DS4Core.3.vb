@@ -74,7 +74,7 @@ Partial Public NotInheritable Class DS4Core
         xmlconf.WriteElementString("DefaultLaserTick", DefaultLaserTick.ToString)
         ' Only the value for the argument 1000 is saved, and LoadConfig sets it back through the
         ' same argument.
-        xmlconf.WriteElementString("LaserOnDelay1000", Me.LaserOnDelay(1000).ToString)
+        xmlconf.WriteElementString("LaserOnDelay1000", Me.DefaultLaserOnDelay(1000).ToString)
         xmlconf.WriteElementString("DefaultlaserOnPendenza", DefaultLaserOnPendenza.ToString)
         ' The off delay is read through DefaultLaserOffDelay, not LaserOffDelay, and LoadConfig
         ' writes it back through the same member.
@@ -329,7 +329,7 @@ Partial Public NotInheritable Class DS4Core
                                             DefaultLaserTick = xmlconf.Value
                                         Case "LaserOnDelay1000"
                                             xmlconf.Read()
-                                            Me.LaserOnDelay(1000) = xmlconf.Value
+                                            Me.DefaultLaserOnDelay(1000) = xmlconf.Value
                                         Case "DefaultlaserOnPendenza"
                                             xmlconf.Read()
                                             DefaultLaserOnPendenza = xmlconf.Value

@@ -547,7 +547,7 @@ Partial Public NotInheritable Class DS4Core
                 _LayerSelected = value
 
                 AggiornaOggettiLayer()
-                RaiseEvent ModificatoObjSelEvent(Layers(value).ObjectSelected)
+                RaiseEvent ModificatoObjSel(Layers(value).ObjectSelected)
 
                 RefreshGraphics()
             End If
@@ -585,7 +585,7 @@ Partial Public NotInheritable Class DS4Core
         Me.Layers.Insert(IndicePosizione, New DS4Layer(IndicePosizione + 1))
         _LayerSelected = IndicePosizione
         Layers(_LayerSelected).ObjectSelected = -1
-        RaiseEvent ModificatoObjSelEvent(Layers(_LayerSelected).ObjectSelected)
+        RaiseEvent ModificatoObjSel(Layers(_LayerSelected).ObjectSelected)
         AggiornaListaLayer()
         AggiornaOggettiLayer()
 
@@ -615,7 +615,7 @@ Partial Public NotInheritable Class DS4Core
         For i As Integer = 0 To Layers.Count - 1
             tmp(i) = Layers(i).Nome
         Next
-        RaiseEvent ModificataListaLayerEvent(tmp)
+        RaiseEvent ModificataListaLayer(tmp)
         RefreshGraphics()
     End Sub
 #End Region
@@ -653,7 +653,7 @@ Partial Public NotInheritable Class DS4Core
                     _FinishWait()
                 End If
                 SetBusy(False)
-                RaiseEvent UltimoTempoEsecuzioneEvent(Now.Subtract(t_inizioMark))
+                RaiseEvent UltimoTempoEsecuzione(Now.Subtract(t_inizioMark))
 
                 If DebugMode Then
                     Console.WriteLine(" Free")
@@ -678,7 +678,7 @@ Partial Public NotInheritable Class DS4Core
                         End If
                     Case DS4Core.TipoMessaggio.AbortException
                         SetBusy(False)
-                        RaiseEvent AbortIntervenutoEvent()
+                        RaiseEvent AbortIntervenuto()
                         If DebugMode Then
                             Console.WriteLine("Abort")
                         End If
@@ -688,7 +688,7 @@ Partial Public NotInheritable Class DS4Core
                         ' reports GetDS4InputFunction(8). One event is raised for each set bit.
                         For t = 0 To 3
                             If Binary.ReadBit(Low, t) Then
-                                RaiseEvent InterlockIntervenutoEvent(GetDS4InputFunction(6 + t))
+                                RaiseEvent InterlockIntervenuto(GetDS4InputFunction(6 + t))
                             End If
                         Next
                         If DebugMode Then
@@ -735,7 +735,7 @@ Partial Public NotInheritable Class DS4Core
     ''' </summary>
     Private Sub SetBusy(ByVal State As Boolean)
         _Busy = State
-        RaiseEvent CambiatoStatoBusyEvent(_Busy)
+        RaiseEvent CambiatoStatoBusy(_Busy)
     End Sub
 
     Private Function IsInterlocked() As Boolean
@@ -747,7 +747,7 @@ Partial Public NotInheritable Class DS4Core
     ''' before redrawing. This keeps the wait screen from racing a half-done paint. With
     ''' DebugNoBoard it does nothing.
     ''' </summary>
-    Private Sub _Wait(ByVal Message As String, ByVal Style As ProgressBarStyle, ByRef Stato As Double)
+    Private Sub _Wait(ByVal Message As String, Optional ByVal Style As ProgressBarStyle = ProgressBarStyle.Marquee, Optional ByRef Stato As Double = 0)
         If Not DebugNoBoard Then
             MouseDownRep = False
             MouseUpRep = False
@@ -757,7 +757,7 @@ Partial Public NotInheritable Class DS4Core
                 Threading.Thread.Sleep(1)
             End While
             RefreshGraphics()
-            RaiseEvent WaitEvent(Message)
+            RaiseEvent Wait(Message)
         End If
     End Sub
 
@@ -767,7 +767,7 @@ Partial Public NotInheritable Class DS4Core
             MouseUpRep = True
             MouseMoveRep = True
             PaintRep = True
-            RaiseEvent FinishWaitEvent()
+            RaiseEvent FinishWait()
             RefreshGraphics()
         End If
     End Sub
@@ -785,7 +785,7 @@ Partial Public NotInheritable Class DS4Core
 
         Dim StartTime As DateTime
 
-        Dim Response As DS4Core.APIresponse = APIresponse.Success
+        Dim Response As APIresponse = APIresponse.Success
         Dim i_Test As Integer = 0
         InitPacchetto()
         While True

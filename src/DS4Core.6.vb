@@ -718,15 +718,6 @@ Partial Public NotInheritable Class DS4Core
         End Set
     End Property
 
-    Public ReadOnly Property Altezza(indiceObj As Integer, unita As globali.UnitaMisura) As Double
-        Get
-            If CheckIndexObj(indiceObj) Then
-                Return Layers(_LayerSelected).Oggetti(indiceObj).Altezza(unita)
-            End If
-        End Get
-
-    End Property
-
 #End Region
 
 #End Region

@@ -510,7 +510,7 @@ Partial Public NotInheritable Class DS4Core
         e.Graphics.DrawRectangle(PenAxis, rett)
 
         'AsseY
-        e.Graphics.DrawLine(PenAxis, 0, DimPix / 2, 0, -(DimPix / 2))
+        e.Graphics.DrawLine(PenAxis, 0, CInt(DimPix / 2), 0, CInt(-(DimPix / 2)))
         e.Graphics.DrawString("Y", Font, PenAxis.Brush, 2, CInt(-DimPix / 2 - 16))
         For i = 1 To PosizMoltAsse
             PosizLatoAsseY = i * Scala
@@ -520,7 +520,7 @@ Partial Public NotInheritable Class DS4Core
 
 
         'AsseX
-        e.Graphics.DrawLine(PenAxis, DimPix / 2, 0, -(DimPix / 2), 0)
+        e.Graphics.DrawLine(PenAxis, CInt(DimPix / 2), 0, CInt(-(DimPix / 2)), 0)
         e.Graphics.DrawString("X", Font, PenAxis.Brush, CInt(DimPix / 2 + 5), 2)
         For i = 1 To PosizMoltAsse
             PosizLatoAsseX = i * Scala

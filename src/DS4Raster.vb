@@ -7,6 +7,28 @@ Imports System.IO
 Partial Public Class DS4Raster
     Inherits DS4obj
 
+    Public Enum DS4TipoRaster
+        Standard
+        LoadOnStream
+    End Enum
+
+    Public Enum DS4DirezioneRaster
+        Orizzontale
+    End Enum
+
+    Private _TipoRaster As DS4TipoRaster
+    Private _Image As Bitmap
+    Private _ViewImage As Bitmap
+    Private _Info As ImageInfo
+    Private _BMPstream As BMPdecoder
+    Private _EsposizioneMin As Integer
+    Private _Precisione As Integer
+    Private _PixelAcc As Integer
+    Private _SaltaBianchi As Boolean
+    Private _InvertiColori As Boolean
+    Private _BloccaAsse As Boolean
+    Private _DirezioneRaster As DS4DirezioneRaster
+
     ''' <summary>
     ''' Builds a raster from a picture file (Standard) or from an 8-bit BMP read row by row through
     ''' BMPdecoder. If the file does not exist, nothing is loaded and no exception is raised, so

@@ -14,25 +14,22 @@ Public Class DS4Vector
 #End Region
 
 #Region "Membri privati"
-    Private _PathFile As String
     ''' <summary>
     ''' Commands centred so the bounding box centre is (0, 0). SelectPen entries carry the pen
     ''' number in Punto.
     ''' </summary>
     Private _vect As List(Of DS4components.Comando)
-    Private _posizione As DS4components.DS4pointDouble
-    Private _dimensione As DS4components.DimensioneObj
     ''' <summary>
     ''' Size as loaded. Execute and calcolaDraw divide by it, so a drawing with zero width or height
     ''' gives an infinite or NaN scale.
     ''' </summary>
     Dim _dimensioneIniziale As DS4components.DimensioneObj
-    Private _Icona As Icon
     ''' <summary>
     ''' Preview cache, one polyline per pen-up, rebuilt by calcolaDraw.
     ''' </summary>
     Private _vc As New List(Of List(Of Point))
     Private _vcpen As New List(Of Pen)
+    Private _oldAng() As DS4components.DS4pointInteger
 
 #End Region
 

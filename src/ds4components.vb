@@ -76,6 +76,12 @@ Public Class DS4components
  Public Structure Comando
   Dim TipoComando As Integer
   Dim Punto As Object
+
+  Public Enum ComandiPLT
+   PenUp = 0
+   PenDown = 1
+   SelectPen = 2
+  End Enum
  End Structure
 
 #End Region

@@ -326,6 +326,7 @@ Partial Public NotInheritable Class DS4Core
             ' Any failure while loading leaves the core with a fresh empty job and shows the error
             ' message.
             NuovoJob()
+            _FinishWait()
             MsgBox(ex.Message)
         End Try
     End Sub

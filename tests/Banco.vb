@@ -64,6 +64,30 @@ Public Class Banco
         Return Path.Combine(Cartella, "Dati", nome)
     End Function
 
+    ' Starts a job and waits until the board has reported Busy and then Free; returns what the
+    ' board received meanwhile.
+    Public Function Marca(ByVal avvio As Action) As String
+        Dim stati As New List(Of Boolean)
+        Dim h As Global.DS4Core.DS4Core.CambiatoStatoBusyEventHandler = Sub(s)
+                                                                           SyncLock stati
+                                                                               stati.Add(s)
+                                                                           End SyncLock
+                                                                       End Sub
+        AddHandler Laser.CambiatoStatoBusy, h
+        Dim dal As Integer = Segno()
+        Try
+            avvio()
+            Attendi(Function()
+                        SyncLock stati
+                            Return stati.Contains(True) AndAlso Not stati.Last
+                        End SyncLock
+                    End Function)
+        Finally
+            RemoveHandler Laser.CambiatoStatoBusy, h
+        End Try
+        Return Pacchetti(dal)
+    End Function
+
     ' A path under the test folder, written with backslashes as the core writes them.
     Public Function Percorso(ByVal relativo As String) As String
         Return Cartella.Replace("/", "\") & "\" & relativo

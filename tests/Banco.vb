@@ -41,6 +41,15 @@ Public Class Banco
         Loop
     End Sub
 
+    ' Waits until the board has taken every packet queued so far.
+    Public Sub Quiete()
+        Dim prima As Integer
+        Do
+            prima = Segno()
+            Thread.Sleep(150)
+        Loop Until Segno() = prima
+    End Sub
+
     Public Function Segno() As Integer
         Return _uscita.GetStringBuilder.Length
     End Function

@@ -23,6 +23,8 @@ Namespace TCP
         ' Starts listening and returns: clients are accepted on a background thread, so the
         ' server does not keep the host's process alive.
         Public Sub ListenAndAccept()
+            ' As servers do, it can listen again on a port whose last connections are closing.
+            _listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
             _listener.Start()
             Dim t As New Thread(AddressOf Accetta)
             t.IsBackground = True

@@ -17,6 +17,17 @@ Public Class SchedaTests
     End Sub
 
     <Fact>
+    Public Sub DisconnettiERiconnette()
+        Dim prima As Integer = B.Connessioni.Count
+        Dim dal As Integer = B.Segno()
+        B.Laser.Disconnetti()
+        ' A dropped connection starts a new Connetti, which sends the default configuration again.
+        Banco.Attendi(Function() B.Connessioni.Count >= prima + 2 AndAlso B.Pacchetti(dal).Contains("<set id='LaserTiming'>50</set>"))
+        Assert.Equal({False, True}, B.Connessioni.Skip(prima))
+        Assert.True(B.Laser.IsConnected)
+    End Sub
+
+    <Fact>
     Public Sub EseguiJobMarcaIlDisegnoInBit()
         B.NuovoJobConDisegno()
         ' The drawing is 20 x 10 mm; 40 mm wide at (30, -20) mm, at 200 bit/mm.

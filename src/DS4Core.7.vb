@@ -94,7 +94,7 @@ Partial Public NotInheritable Class DS4Core
     End Property
 
     Public Sub SpostaSu()
-        If ObjectSelected > -1 Then
+        If ObjectSelected > 0 Then
             _Layers(_LayerSelected).SpostaObj(ObjectSelected, _Layers(_LayerSelected).ObjectSelected - 1)
             ObjectSelected = _Layers(_LayerSelected).ObjectSelected - 1
             AggiornaOggettiLayer()
@@ -237,8 +237,8 @@ Partial Public NotInheritable Class DS4Core
 
     Public Sub Ricentra()
         ' These reset methods do not repaint; call RefreshGraphics afterwards.
-        ShiftPlane.X = 0
-        ShiftPlane.Y = 0
+        ShiftPlane.X = CInt(_pic.Width / 2)
+        ShiftPlane.Y = CInt(_pic.Height / 2)
     End Sub
 
     Public Sub AnnullaZoom()

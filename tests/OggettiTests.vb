@@ -94,6 +94,10 @@ Public Class OggettiTests
             .SpostaOggetto(0)
             Assert.Equal("c.pnga.pngb.png", Nomi())
             Assert.Equal(0, .ObjectSelected)
+            ' The first object cannot go up: it stays first and selected.
+            .SpostaSu()
+            Assert.Equal("c.pnga.pngb.png", Nomi())
+            Assert.Equal(0, .ObjectSelected)
             .EliminaObj(0)
             Assert.Equal("a.pngb.png", Nomi())
             Assert.Equal("a.png", .GetObjSelected.Nome)

@@ -83,12 +83,9 @@ Public Class VistaMouseTests
             v.Mouse("Move", MouseButtons.Middle, 150, 120)
             v.Mouse("Up", MouseButtons.Middle, 150, 120)
             Assert.Equal(Color.Blue.ToArgb, v.Immagine().GetPixel(350, 200).ToArgb)
-            ' Ricentra puts the origin back at the view's corner.
+            ' Ricentra puts the origin back at the view's centre.
             B.Laser.Ricentra()
-            Assert.Equal(Color.Blue.ToArgb, v.Immagine().GetPixel(0, 200).ToArgb)
-            v.Mouse("Down", MouseButtons.Middle, 0, 0)
-            v.Mouse("Move", MouseButtons.Middle, 300, 300)
-            v.Mouse("Up", MouseButtons.Middle, 300, 300)
+            Assert.Equal(Color.Blue.ToArgb, v.Immagine().GetPixel(300, 200).ToArgb)
 
             ' At 50% the 300 mm area is 225 px wide: its frame is at x 188.
             Assert.Equal(Color.White.ToArgb, v.Immagine().GetPixel(188, 250).ToArgb)

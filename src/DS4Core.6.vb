@@ -369,7 +369,7 @@ Partial Public NotInheritable Class DS4Core
         no_ext = no_ext.Remove(no_ext.IndexOf(".job"), 4)
 
         'Estrazione path senza filename ed estensione
-        no_name = percorso.Remove(percorso.IndexOf(no_ext) - 1, no_ext.Length + 5)
+        no_name = percorso.Remove(percorso.LastIndexOf(no_ext & ".job") - 1, no_ext.Length + 5)
 
         Try
             ' The previous layer folder and job file are removed before rewriting. Failures are

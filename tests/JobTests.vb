@@ -28,10 +28,14 @@ Public Class JobTests
             .Ripetizioni(0) = 2
             .AbilitaPenna(0, 7) = False
 
-            Dim job As String = B.Percorso("Lavori\prova.job")
+            ' Saved in an existing folder with the job's name, the layers go under that folder.
+            Dim cartella As String = Path.Combine(B.Cartella, "Lavori")
+            If Directory.Exists(cartella) Then Directory.Delete(cartella, True)
+            Directory.CreateDirectory(Path.Combine(cartella, "prova"))
+            Dim job As String = B.Percorso("Lavori\prova\prova.job")
             .SalvaJob(job, True)
-            Assert.True(File.Exists(Path.Combine(B.Cartella, "Lavori", "Layers", "prova", "prova_Vettori.lay")))
-            Assert.True(File.Exists(Path.Combine(B.Cartella, "Lavori", "Layers", "prova", "prova_Immagini.lay")))
+            Assert.True(File.Exists(Path.Combine(cartella, "prova", "Layers", "prova", "prova_Vettori.lay")))
+            Assert.True(File.Exists(Path.Combine(cartella, "prova", "Layers", "prova", "prova_Immagini.lay")))
 
             .NuovoJob()
             Dim caricato As String = Nothing

@@ -15,7 +15,7 @@ Partial Public NotInheritable Class DS4Core
         ElseIf lClock > 4095 Then
             lClock = 4095
         End If
-        addComando("<set id='LaserPipelineDelay'>" & Delay.ToString & "</set>" & vbCr)
+        addComando("<set id='LaserPipelineDelay'>" & lClock.ToString & "</set>" & vbCr)
     End Sub
 #Region "Wait"
     ''' <summary>

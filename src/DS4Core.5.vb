@@ -482,6 +482,7 @@ Partial Public NotInheritable Class DS4Core
         ' This expects thr_Esecuzione to have been created by one of the Esegui methods. Only the
         ' most recently started job thread can be stopped.
         thr_Esecuzione.Abort()
+        thr_Esecuzione.Join()
         SvuotaBuffer()
         _FinishWait()
     End Sub

@@ -327,6 +327,7 @@ Partial Public Class DS4Raster
     ''' </summary>
     Private Sub InitParamRaster()
         With _laser
+            .LaserTiming(_laser.DefaultLaserTick)
             .LaserStandby(1, _laser.DutyPreionizzazione, _laser.PeriodoPreionizzazione)
             .LaserPulse(1, 0, _laser.PeriodoPreionizzazione)
 

@@ -237,6 +237,7 @@ Public Class DS4Vector
     Private Sub InitParamVector()
 
         With _laser
+            .LaserTiming(_laser.DefaultLaserTick)
             .LaserStandby(1, _laser.DutyPreionizzazione, _laser.PeriodoPreionizzazione)
             .LaserPulse(1, 0, _laser.PeriodoPreionizzazione)
             .JumpSpeed(_laser.DefaultVelocitaJump)

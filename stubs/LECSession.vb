@@ -33,6 +33,8 @@ Namespace LanmarkControls.LECSession
         Private _inJob As Boolean
         Private _scartaJob As Boolean
         Private _generazione As Integer
+        ' A board takes a packet whole: an Abort acts before or after it, never in its middle.
+        Private ReadOnly _scheda As New Object
 
         Public Function loginSession(ByVal local As String, ByVal board As String, ByVal port As Integer, ByVal timeout As UInteger) As UInteger
             If Not _connesso Then
@@ -61,41 +63,43 @@ Namespace LanmarkControls.LECSession
 
         Public Function sendStreamData(ByVal packet As String, ByVal n As Integer) As Integer
             If Not _connesso Then Return NotConnected
-            Console.WriteLine(packet.Replace(vbCr, "").Replace(vbLf, ""))
-            For Each m As Match In Comandi.Matches(packet)
-                Select Case m.Groups(1).Value & m.Groups(2).Value
-                    Case "BeginJob"
-                        _inJob = True
-                        Dim scattati As UInteger = _mascheraInterlock And ((Registro() >> 6) And &HFUI)
-                        _scartaJob = scattati <> 0
-                        If _scartaJob Then
-                            Messaggio(InterlockException, scattati)
-                        Else
-                            Evento(Busy, 0)
-                        End If
-                    Case "EndJob"
-                        _inJob = False
-                        If _scartaJob Then
-                            _scartaJob = False
-                        Else
-                            Dim generazione As Integer = _generazione
-                            Dim dopo As Date = Now.AddMilliseconds(TempoMarcatura)
-                            _eventi.Add(Sub()
-                                            Dim attesa As Double = dopo.Subtract(Now).TotalMilliseconds
-                                            If attesa > 0 Then Thread.Sleep(CInt(attesa))
-                                            If generazione = _generazione Then RaiseEvent OnMessageEvent(Free, 0)
-                                        End Sub)
-                        End If
-                    Case "ApplicationEvent"
-                        If Not _scartaJob Then Messaggio(CUInt(m.Groups(3).Value), CUInt(m.Groups(4).Value))
-                    Case "WriteDigital"
-                        If Not _scartaJob Then
-                            ' UserOut1..4 are DIO bits 10..13.
-                            Dim bit As UInteger = 1UI << (9 + CInt(m.Groups(3).Value))
-                            _uscite = If(m.Groups(4).Value = "1", _uscite Or bit, _uscite And Not bit)
-                        End If
-                End Select
-            Next
+            SyncLock _scheda
+                Console.WriteLine(packet.Replace(vbCr, "").Replace(vbLf, ""))
+                For Each m As Match In Comandi.Matches(packet)
+                    Select Case m.Groups(1).Value & m.Groups(2).Value
+                        Case "BeginJob"
+                            _inJob = True
+                            Dim scattati As UInteger = _mascheraInterlock And ((Registro() >> 6) And &HFUI)
+                            _scartaJob = scattati <> 0
+                            If _scartaJob Then
+                                Messaggio(InterlockException, scattati)
+                            Else
+                                Evento(Busy, 0)
+                            End If
+                        Case "EndJob"
+                            _inJob = False
+                            If _scartaJob Then
+                                _scartaJob = False
+                            Else
+                                Dim generazione As Integer = _generazione
+                                Dim dopo As Date = Now.AddMilliseconds(TempoMarcatura)
+                                _eventi.Add(Sub()
+                                                Dim attesa As Double = dopo.Subtract(Now).TotalMilliseconds
+                                                If attesa > 0 Then Thread.Sleep(CInt(attesa))
+                                                If generazione = _generazione Then RaiseEvent OnMessageEvent(Free, 0)
+                                            End Sub)
+                            End If
+                        Case "ApplicationEvent"
+                            If Not _scartaJob Then Messaggio(CUInt(m.Groups(3).Value), CUInt(m.Groups(4).Value))
+                        Case "WriteDigital"
+                            If Not _scartaJob Then
+                                ' UserOut1..4 are DIO bits 10..13.
+                                Dim bit As UInteger = 1UI << (9 + CInt(m.Groups(3).Value))
+                                _uscite = If(m.Groups(4).Value = "1", _uscite Or bit, _uscite And Not bit)
+                            End If
+                    End Select
+                Next
+            End SyncLock
             Return 0
         End Function
 
@@ -112,10 +116,12 @@ Namespace LanmarkControls.LECSession
                     _mascheraInterlock = Convert.ToUInt32(Regex.Match(msg, ">0x([0-9A-Fa-f]+)<").Groups(1).Value, 16)
                 Case "Abort"
                     ' Drops the rest of the job being marked and a Free still to come.
-                    _generazione += 1
-                    _scartaJob = _inJob
-                    _inJob = False
-                    Messaggio(AbortException, 0)
+                    SyncLock _scheda
+                        _generazione += 1
+                        _scartaJob = _inJob
+                        _inJob = False
+                        Messaggio(AbortException, 0)
+                    End SyncLock
                 Case "Suspend", "Resume"
                 Case Else
                     Return 9

@@ -49,17 +49,9 @@ Public Class MarcaturaTests
     End Sub
 
     <Fact>
-    Public Sub JobContinuoEIngombroFinoAllAbort()
+    Public Sub IngombroEJobContinuoFinoAllAbort()
         B.NuovoJobConDisegno()
         Dim dal As Integer = B.Segno()
-        B.Laser.EseguiJobContinuo()
-        Banco.Attendi(Function() Regex.Matches(B.Pacchetti(dal), "<WaitForIO>0,2,0,0</WaitForIO><BeginJob/>").Count > 2)
-        B.Laser.AbortEsecuzione()
-        Thread.Sleep(300)
-        dal = B.Segno()
-        Thread.Sleep(300)
-        Assert.DoesNotContain("<BeginJob/>", B.Pacchetti(dal))
-
         ' The outline: jumps to the four corners at the outline speed, until aborted.
         B.Laser.Ingombro()
         Banco.Attendi(Function() B.Pacchetti(dal).Contains("<JumpAbs>-2000,1000,0</JumpAbs><JumpAbs>2000,1000,0</JumpAbs><JumpAbs>2000,-1000,0</JumpAbs><JumpAbs>-2000,-1000,0</JumpAbs></Data>"))
@@ -68,6 +60,36 @@ Public Class MarcaturaTests
         dal = B.Segno()
         Thread.Sleep(300)
         Assert.DoesNotContain("<JumpAbs>", B.Pacchetti(dal))
+        ' The next job marks on the configured laser tick again, not on the outline's.
+        Dim job As String = B.Marca(AddressOf B.Laser.EseguiJob)
+        job = job.Remove(job.IndexOf("<set id='LaserPulse'>"))
+        Assert.Equal("50", Regex.Matches(job, "<set id='LaserTiming'>(\d+)<").Cast(Of Match).Last.Groups(1).Value)
+
+        ' A continuous job with a drawing and a bitmap: once the board is quiet after an abort,
+        ' the abort's own packet was the last and the core is not busy.
+        B.Laser.NuovoOggetto(B.Immagine("abort.png", 20, 10))
+        Dim stati As New List(Of Boolean)
+        Dim h As Global.DS4Core.DS4Core.CambiatoStatoBusyEventHandler = Sub(stato)
+                                                                           SyncLock stati
+                                                                               stati.Add(stato)
+                                                                           End SyncLock
+                                                                       End Sub
+        AddHandler B.Laser.CambiatoStatoBusy, h
+        Try
+            For giro As Integer = 1 To 4
+                Dim inizio As Integer = B.Segno(), lavori As Integer = giro
+                B.Laser.EseguiJobContinuo()
+                Banco.Attendi(Function() Regex.Matches(B.Pacchetti(inizio), "<BeginJob/>").Count > lavori)
+                B.Laser.AbortEsecuzione()
+                B.Quiete()
+                Assert.Matches("^<Data[^>]*><set id='LaserStandby'>1,0,50</set></Data>$", B.Pacchetti(inizio).TrimEnd().Split(CChar(vbLf)).Last.Trim())
+                SyncLock stati
+                    Assert.False(stati.Last)
+                End SyncLock
+            Next
+        Finally
+            RemoveHandler B.Laser.CambiatoStatoBusy, h
+        End Try
     End Sub
 
     <Fact>

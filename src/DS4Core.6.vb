@@ -559,7 +559,7 @@ Partial Public NotInheritable Class DS4Core
             Layers(_LayerSelected).Oggetti(indiceObj).Dispose()
             Layers(_LayerSelected).Oggetti.RemoveAt(indiceObj)
 
-            If Layers(_LayerSelected).ObjCount > 1 Then
+            If Layers(_LayerSelected).ObjCount > 0 Then
                 ObjectSelected = 0
             Else
                 ObjectSelected = -1

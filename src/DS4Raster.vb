@@ -83,6 +83,7 @@ Partial Public Class DS4Raster
         Dim pixelx As Integer
         Dim pixely As Integer
 
+        Try
         reader.Read()
         While Not (reader.NodeType = XmlNodeType.EndElement And reader.Name = "Oggetto")
             Select Case reader.NodeType
@@ -155,7 +156,9 @@ Partial Public Class DS4Raster
                                             ' saved pixel count, so marking uses the same grid as
                                             ' when it was saved.
                                             If _TipoRaster = DS4TipoRaster.Standard AndAlso ((Not pixelx = _Image.Width) Or Not pixely = _Image.Height) Then
-                                                _Image = _Riscala(_PathFile, pixelx, pixely, DistancexInverse, DistanceyInverse, System.Drawing.Drawing2D.InterpolationMode.Bilinear)
+                                                Dim Riscalata As Bitmap = _Riscala(_PathFile, pixelx, pixely, DistancexInverse, DistanceyInverse, System.Drawing.Drawing2D.InterpolationMode.Bilinear)
+                                                _Image.Dispose()
+                                                _Image = Riscalata
                                             End If
                                             _Info = New ImageInfo(pixelx, pixely, DistancexInverse, DistanceyInverse)
                                             _Info.BloccaProporzioni = reader.Value
@@ -236,6 +239,11 @@ Partial Public Class DS4Raster
             End Select
             reader.Read()
         End While
+        Catch ex As Exception
+            ' As in the other constructor, the image, the preview and the file are released.
+            Me.Dispose()
+            Throw
+        End Try
     End Sub
 
     ''' <summary>
@@ -618,7 +626,7 @@ Partial Public Class DS4Raster
                 Dim Pixel As Integer = _Info.PixelVerticali
                 Select Case unita
                     Case UnitaMisura.Bits
-                        _Info.DistanzaVerticale = _laser.bit2mmXY(value) / (25.4 * _Info.DPIVerticali)
+                        _Info.DistanzaVerticale = _laser.bit2mmXY(value) / Pixel
                     Case UnitaMisura.Millimetri
                         ' Setting millimetres keeps the pixel count and changes the pitch: 50 mm
                         ' over 500 rows gives 0.1 mm.
@@ -655,7 +663,7 @@ Partial Public Class DS4Raster
             Dim Pixel As Integer = _Info.PixelOrizzontali
             Select Case unita
                 Case UnitaMisura.Bits
-                    _Info.DistanzaOrizzontale = _laser.bit2mmXY(value) / (25.4 * _Info.DPIOrizzontali)
+                    _Info.DistanzaOrizzontale = _laser.bit2mmXY(value) / Pixel
                 Case UnitaMisura.Millimetri
                     ' Setting millimetres keeps the pixel count and changes the pitch: 80 mm over
                     ' 800 columns gives 0.1 mm.
@@ -672,9 +680,9 @@ Partial Public Class DS4Raster
         End Get
         Set(ByVal value As DimensioneObj)
             'Effettuo setaggio dell'altezza
-            Me.Altezza(UnitaMisura.Millimetri) = value.Altezza
+            Me.Altezza(unita) = value.Altezza
             'Effetto setaggio larghezza
-            Me.Larghezza(UnitaMisura.Millimetri) = value.Larghezza
+            Me.Larghezza(unita) = value.Larghezza
         End Set
     End Property
 
@@ -690,7 +698,7 @@ Partial Public Class DS4Raster
                 Case TipoCentro.TopLeft
                     ' Top-left X is the centre minus half the width: centre 100 and width 40 give
                     ' 80.
-                    centro = _posizione.X - (Larghezza(unita) / 2)
+                    centro = _posizione.X - (Larghezza(UnitaMisura.Millimetri) / 2)
             End Select
             Select Case unita
                 Case UnitaMisura.Bits
@@ -714,7 +722,7 @@ Partial Public Class DS4Raster
                 Case TipoCentro.CentroOggetto
                     _posizione.X = v_
                 Case TipoCentro.TopLeft
-                    _posizione.X = v_ + (Larghezza(unita) / 2)
+                    _posizione.X = v_ + (Larghezza(UnitaMisura.Millimetri) / 2)
             End Select
         End Set
     End Property
@@ -728,7 +736,7 @@ Partial Public Class DS4Raster
                 Case TipoCentro.TopLeft
                     ' Y grows upward here, so the top edge is the centre plus half the height:
                     ' centre 50 and height 20 give 60.
-                    centro = _posizione.Y + (Altezza(unita) / 2)
+                    centro = _posizione.Y + (Altezza(UnitaMisura.Millimetri) / 2)
             End Select
             Select Case unita
                 Case UnitaMisura.Bits
@@ -753,7 +761,7 @@ Partial Public Class DS4Raster
                     _posizione.Y = v_
                 Case TipoCentro.TopLeft
                     ' Inverse of the getter: a top edge of 60 with height 20 gives a centre of 50.
-                    _posizione.Y = v_ - (Altezza(unita) / 2)
+                    _posizione.Y = v_ - (Altezza(UnitaMisura.Millimetri) / 2)
             End Select
         End Set
     End Property
@@ -833,8 +841,8 @@ Partial Public Class DS4Raster
         Else
             ' With BloccaAsse all rows lie on the centre line, so the rectangle collapses to a
             ' segment. Corners 2 and 3 repeat corners 1 and 0.
-            Punti(0) = New DS4pointDouble(PosInizialeX, Me.Y(UnitaMisura.Millimetri, TipoCentro.CentroOggetto))
-            Punti(1) = New DS4pointDouble(PosInizialeX + larg, Me.Y(UnitaMisura.Millimetri, TipoCentro.CentroOggetto))
+            Punti(0) = New DS4pointDouble(PosInizialeX, Me.Y(unita, TipoCentro.CentroOggetto))
+            Punti(1) = New DS4pointDouble(PosInizialeX + larg, Me.Y(unita, TipoCentro.CentroOggetto))
 
             Punti(2) = New DS4pointDouble(Punti(1).X, Punti(1).Y)
             Punti(3) = New DS4pointDouble(Punti(0).X, Punti(0).Y)
@@ -935,8 +943,8 @@ Partial Public Class DS4Raster
         Set(ByVal value As Boolean)
             If _TipoRaster = DS4TipoRaster.Standard AndAlso Not value = _InvertiColori Then
                 _ViewImage = InvertiColoriImmmagine(_ViewImage)
-                _InvertiColori = value
             End If
+            _InvertiColori = value
         End Set
     End Property
 
@@ -977,7 +985,10 @@ Partial Public Class DS4Raster
             ' 0.0846 mm.
             DistanceX = Me.Larghezza(UnitaMisura.Millimetri) / PX
             DistanceY = Me.Altezza(UnitaMisura.Millimetri) / PY
-            _Image = _Riscala(_PathFile, PX, PY, DistanceX, DistanceY, Algoritmo)
+            Dim Riscalata As Bitmap = _Riscala(_PathFile, PX, PY, DistanceX, DistanceY, Algoritmo)
+            ' _Riscala leaves the file's full-size bitmap in _Image: it is released here.
+            _Image.Dispose()
+            _Image = Riscalata
             ' Rebuilding _Info from the bitmap would lose the lock flag, so the flag is carried
             ' over.
             BloccaProp = _Info.BloccaProporzioni
@@ -1063,14 +1074,15 @@ Partial Public Class DS4Raster
         Dim Angoli(0 To 3) As DS4pointDouble
         Dim calc As Double
         calc = (_Info.DistanzaOrizzontale * _PixelAcc)
+        If unita = UnitaMisura.Bits Then calc = _laser.mm2bitXY(calc)
         'Angoli
         Angoli(0) = New DS4pointDouble(PosInizialeX - calc, PosInizialeY) 'Aniziale
         Angoli(1) = New DS4pointDouble(PosInizialeX, PosInizialeY) 'aF2
         Angoli(2) = New DS4pointDouble(PosInizialeX, PosInizialeY - Altez) 'ap2
         Angoli(3) = New DS4pointDouble(PosInizialeX - calc, PosInizialeY - Altez) 'ap1
         If BloccaAsse Then
-            Angoli(0) = New DS4pointDouble(PosInizialeX - calc, Me.Y(UnitaMisura.Millimetri, TipoCentro.CentroOggetto))
-            Angoli(1) = New DS4pointDouble(PosInizialeX, Me.Y(UnitaMisura.Millimetri, TipoCentro.CentroOggetto))
+            Angoli(0) = New DS4pointDouble(PosInizialeX - calc, Me.Y(unita, TipoCentro.CentroOggetto))
+            Angoli(1) = New DS4pointDouble(PosInizialeX, Me.Y(unita, TipoCentro.CentroOggetto))
 
             Angoli(2) = Angoli(1)
             Angoli(3) = Angoli(0)
@@ -1213,7 +1225,7 @@ Partial Public Class DS4Raster
         Private _stride As Integer
         Private _padding As Integer
 
-        Private _LastLine As Integer
+        Private _LastLine As Integer = -1
         Private _Line() As Byte
 
         Public Sub New(ByVal FileName As String)
@@ -1250,13 +1262,15 @@ Partial Public Class DS4Raster
         Public ReadOnly Property DistanzaVerticale() As Double
             Get
                 ' 1000 divided by pixels per metre gives millimetres per pixel: 11811 gives about
-                ' 0.0847 mm.
+                ' 0.0847 mm. A file that gives no resolution is read at 96 DPI.
+                If _header.vertical_resolution = 0 Then Return 25.4 / 96
                 Return 1000 / _header.vertical_resolution
             End Get
         End Property
 
         Public ReadOnly Property DistanzaOrizzontale() As Double
             Get
+                If _header.horizontal_resolution = 0 Then Return 25.4 / 96
                 Return 1000 / _header.horizontal_resolution
             End Get
         End Property
@@ -1281,7 +1295,7 @@ Partial Public Class DS4Raster
             ' Only one row is cached. Reading pixels in row order touches the file once per row,
             ' while jumping between rows seeks again every time.
             If _LastLine <> i_y Then
-                _br.BaseStream.Position = _header.bitmap_offset + ((i_y * _stride) + i_x)
+                _br.BaseStream.Position = _header.bitmap_offset + (i_y * _stride)
                 _Line = _br.ReadBytes(_header.width)
                 _LastLine = i_y
             End If
@@ -1314,8 +1328,8 @@ Partial Public Class DS4Raster
 
             Dim lunghezzaFile As Long = _br.BaseStream.Length
             ' Every pixel takes at least one byte, so a width, height or data offset beyond the
-            ' file length is rejected before any seek.
-            If _header.width <= 0 OrElse _header.height <= 0 OrElse _header.width > lunghezzaFile OrElse _header.height > lunghezzaFile OrElse _header.bitmap_offset > lunghezzaFile Then
+            ' file length is rejected before any seek, as is any file but an uncompressed 8-bit one.
+            If _header.bits_per_pixel <> 8 OrElse _header.compression <> 0 OrElse _header.width <= 0 OrElse _header.height <= 0 OrElse _header.width > lunghezzaFile OrElse _header.height > lunghezzaFile OrElse _header.bitmap_offset > lunghezzaFile Then
                 Throw New InvalidDataException("Intestazione BMP non valida")
             End If
 

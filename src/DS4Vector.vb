@@ -181,9 +181,12 @@ Public Class DS4Vector
         _posizione = Nothing
         _dimensione = Nothing
         _PathFile = Nothing
-        For i As Integer = 0 To _vect.Count - 1
-            _vect(i) = Nothing
-        Next
+        ' A drawing whose file was missing has no commands.
+        If Not IsNothing(_vect) Then
+            For i As Integer = 0 To _vect.Count - 1
+                _vect(i) = Nothing
+            Next
+        End If
         _vect = Nothing
         _dimensioneIniziale = Nothing
         _Icona = Nothing
@@ -426,9 +429,9 @@ Public Class DS4Vector
             Return New DS4components.DimensioneObj(Altezza(unita), Larghezza(unita))
         End Get
         Set(ByVal value As DS4components.DimensioneObj)
-            ' Both sides are always stored as millimetres, whatever unita is.
-            Altezza(UnitaMisura.Millimetri) = value.Altezza
-            Larghezza(UnitaMisura.Millimetri) = value.Larghezza
+            ' Both sides are given in unita.
+            Altezza(unita) = value.Altezza
+            Larghezza(unita) = value.Larghezza
         End Set
     End Property
 
@@ -443,7 +446,7 @@ Public Class DS4Vector
                 Case TipoCentro.TopLeft
                     ' The position is stored as the centre in millimetres. TopLeft is centre minus
                     ' half the width; e.g. centre 100 and width 40 gives 80.
-                    value = _posizione.X - (Larghezza(unita) / 2)
+                    value = _posizione.X - (Larghezza(UnitaMisura.Millimetri) / 2)
             End Select
 
             Select Case unita
@@ -468,7 +471,7 @@ Public Class DS4Vector
                     _posizione.X = value
                 Case TipoCentro.TopLeft
                     ' Inverse of the getter: the centre is TopLeft plus half the width.
-                    _posizione.X = value + (Larghezza(unita) / 2)
+                    _posizione.X = value + (Larghezza(UnitaMisura.Millimetri) / 2)
             End Select
         End Set
     End Property
@@ -481,7 +484,7 @@ Public Class DS4Vector
                 Case TipoCentro.TopLeft
                     ' TopLeft lies above the centre because Y grows upward; e.g. centre 50 and
                     ' height 20 gives 60.
-                    value = _posizione.Y + (Altezza(unita) / 2)
+                    value = _posizione.Y + (Altezza(UnitaMisura.Millimetri) / 2)
             End Select
 
             Select Case unita
@@ -506,7 +509,7 @@ Public Class DS4Vector
                     _posizione.Y = value
                 Case TipoCentro.TopLeft
                     ' Inverse of the getter: the centre is TopLeft minus half the height.
-                    _posizione.Y = value - (Altezza(unita) / 2)
+                    _posizione.Y = value - (Altezza(UnitaMisura.Millimetri) / 2)
             End Select
         End Set
     End Property
@@ -635,6 +638,7 @@ Public Class DS4Vector
     ''' </summary>
     Private Sub calcolaDraw(ByVal Ang() As DS4components.DS4pointInteger)
         _vc = New List(Of List(Of Point))
+        _vcpen.ForEach(Sub(p) p.Dispose())
         _vcpen = New List(Of Pen)
 
         Dim tmp As New List(Of Point)

@@ -211,7 +211,7 @@ Public Class DS4components
 
   Public Sub New()
    ' The distances start at 0. Until they are set, both DPI properties divide by zero and return
-   ' Infinity. With the lock on, the first distance set from 0 gives a non-finite ratio.
+   ' Infinity. With the lock on, a distance set from 0 has no ratio to keep, so it is set alone.
    _BloccaProporzioni = True
    _DistanzaVerticale = 0
    _DistanzaOrizzontale = 0
@@ -255,7 +255,7 @@ Public Class DS4components
    Set(ByVal Value As Double)
     ' With the lock on, the horizontal distance is scaled by the same ratio as the vertical one,
     ' so the pixel aspect stays fixed.
-    If _BloccaProporzioni Then
+    If _BloccaProporzioni AndAlso _DistanzaVerticale <> 0 Then
      _DistanzaOrizzontale *= Value / _DistanzaVerticale
      _DistanzaVerticale = Value
     Else
@@ -269,7 +269,7 @@ Public Class DS4components
     Return _DistanzaOrizzontale
    End Get
    Set(ByVal Value As Double)
-    If _BloccaProporzioni Then
+    If _BloccaProporzioni AndAlso _DistanzaOrizzontale <> 0 Then
      _DistanzaVerticale *= Value / _DistanzaOrizzontale
      _DistanzaOrizzontale = Value
     Else
@@ -347,7 +347,9 @@ Public Class DS4components
    tmp.SetResolution(50, 50)
    Dim gfx As Graphics
    gfx = Graphics.FromImage(tmp)
-   gfx.FillRectangle(New SolidBrush(CreateGrayColor(indiceColore)), New Rectangle(0, 0, 16, 16))
+   Using pennello As New SolidBrush(CreateGrayColor(indiceColore))
+    gfx.FillRectangle(pennello, New Rectangle(0, 0, 16, 16))
+   End Using
    gfx.Dispose()
    gfx = Nothing
    Return tmp
@@ -358,7 +360,9 @@ Public Class DS4components
    tmp.SetResolution(50, 50)
    Dim gfx As Graphics
    gfx = Graphics.FromImage(tmp)
-   gfx.FillRectangle(New SolidBrush(CreateRGBColor(indicePenna)), New Rectangle(0, 0, 16, 16))
+   Using pennello As New SolidBrush(CreateRGBColor(indicePenna))
+    gfx.FillRectangle(pennello, New Rectangle(0, 0, 16, 16))
+   End Using
    gfx.Dispose()
    gfx = Nothing
    Return tmp

@@ -86,6 +86,7 @@ Public Module globali
             'using the gray scale color matrix
             g.DrawImage(originalImg, bound, 0, 0, originalImg.Width, originalImg.Height, GraphicsUnit.Pixel, attributes)
             g.Dispose()
+            attributes.Dispose()
         Catch ex As Exception
             grayMatrix = Nothing
             attributes.Dispose()
@@ -121,7 +122,7 @@ Public Module globali
     End Function
     Public Function InsidePolygon(ByVal Polygon() As DS4pointDouble, ByVal p As DS4pointDouble) As Boolean
         Dim i, j As Integer, c As Boolean = False
-        Dim n As Integer = 5
+        Dim n As Integer = Polygon.Length
         j = n - 1
         For i = 0 To n - 1
             If ((Polygon(i).Y < p.Y AndAlso Polygon(j).Y >= p.Y) OrElse (Polygon(j).Y < p.Y AndAlso Polygon(i).Y >= p.Y)) Then
@@ -142,7 +143,7 @@ Public Module globali
         Ua_numerator = ((b2.X - b1.X) * (a1.Y - b1.Y)) - ((b2.Y - b1.Y) * (a1.X - b1.X))
         Ub_numerator = ((a2.X - a1.X) * (a1.Y - b1.Y)) - ((a2.Y - a1.Y) * (a1.X - b1.X))
 
-        If denominator = 0 Or Ua_numerator = 0 Or Ub_numerator = 0 Then Return Result 'parallel lines or on same lines
+        If denominator = 0 Then Return Result 'parallel lines or on same lines
         Dim ua As Double = Ua_numerator / denominator
         Dim ub As Double = Ub_numerator / denominator
 

@@ -118,13 +118,13 @@ Public Class Banco
     End Function
 
     ' An 8-bit BMP whose bytes are grey levels: pixel (x, y) holds 10 * x + y.
-    Public Function Bmp8bit(ByVal nome As String, ByVal larghezza As Integer, ByVal altezza As Integer) As String
+    Public Function Bmp8bit(ByVal nome As String, ByVal larghezza As Integer, ByVal altezza As Integer, Optional ByVal pixelMetro As Integer = 3780) As String
         Dim riga As Integer = ((larghezza + 3) \ 4) * 4
         Dim dati As New List(Of Byte)
         Dim Aggiungi = Sub(valore As Integer, n As Integer) dati.AddRange(BitConverter.GetBytes(valore).Take(n))
         Aggiungi(&H4D42, 2) : Aggiungi(1078 + riga * altezza, 4) : Aggiungi(0, 4) : Aggiungi(1078, 4)
         Aggiungi(40, 4) : Aggiungi(larghezza, 4) : Aggiungi(altezza, 4) : Aggiungi(1, 2) : Aggiungi(8, 2)
-        Aggiungi(0, 4) : Aggiungi(riga * altezza, 4) : Aggiungi(3780, 4) : Aggiungi(3780, 4) : Aggiungi(256, 4) : Aggiungi(0, 4)
+        Aggiungi(0, 4) : Aggiungi(riga * altezza, 4) : Aggiungi(pixelMetro, 4) : Aggiungi(pixelMetro, 4) : Aggiungi(256, 4) : Aggiungi(0, 4)
         For i As Integer = 0 To 255
             dati.AddRange({CByte(i), CByte(i), CByte(i), CByte(0)})
         Next

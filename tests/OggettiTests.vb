@@ -30,6 +30,9 @@ Public Class OggettiTests
                 ' The 8-bit BMP is read as it streams: 3780 pixels per metre.
                 Assert.Equal(5.0, .Larghezza(3, UnitaMisura.Pixels))
                 Assert.Equal(5 * 1000 / 3780, .Larghezza(3, mm), 6)
+                ' One that gives no resolution is read at 96 DPI.
+                .NuovoOggetto(B.Bmp8bit("senzadpi.bmp", 5, 3, 0), TipoOggetto.BigRaster)
+                Assert.Equal(5 * 25.4 / 96, .Larghezza(4, mm), 6)
             End With
         Finally
             RemoveHandler B.Laser.ModificataListaOggetti, h
@@ -104,7 +107,49 @@ Public Class OggettiTests
             .EliminaObj(1)
             .EliminaObj(5)
             Assert.Equal("a.png", Nomi())
-            Assert.Equal(-1, .ObjectSelected)
+            Assert.Equal(0, .ObjectSelected)
+            ' A drawing whose file is missing is added empty, and can be deleted.
+            .NuovoOggetto(B.Dato("manca.plt"))
+            .EliminaObj(1)
+            Assert.Equal("a.png", Nomi())
+        End With
+    End Sub
+
+    <Fact>
+    Public Sub PosizioneEDimensioniInBit()
+        Dim bit As UnitaMisura = UnitaMisura.Bits
+        B.NuovoJobConDisegno()
+        With B.Laser
+            .NuovoOggetto(B.Immagine("bit.png", 40, 20))
+            ' 200 bits a millimetre: a corner in bits is the corner in millimetres, converted.
+            Dim InBit = Sub(millimetri As Double, bits As Double) Assert.InRange(bits, millimetri * 200 - 1, millimetri * 200 + 1)
+            For i As Integer = 0 To 1
+                .PosizioneX(i, mm) = 10
+                .PosizioneY(i, mm) = -20
+                InBit(.PosizioneX(i, mm, TipoCentro.TopLeft), .PosizioneX(i, bit, TipoCentro.TopLeft))
+                InBit(.PosizioneY(i, mm, TipoCentro.TopLeft), .PosizioneY(i, bit, TipoCentro.TopLeft))
+                .PosizioneX(i, bit, TipoCentro.TopLeft) = 0
+                .PosizioneY(i, bit, TipoCentro.TopLeft) = 0
+                Assert.Equal(.Larghezza(i, mm) / 2, .PosizioneX(i, mm), 6)
+                Assert.Equal(-.Altezza(i, mm) / 2, .PosizioneY(i, mm), 6)
+            Next
+            ' The 40 x 20 pixel picture keeps its proportions.
+            .Larghezza(1, bit) = 4000
+            Assert.Equal(20.0, .Larghezza(1, mm), 6)
+            Assert.Equal(10.0, .Altezza(1, mm), 6)
+            .Altezza(1, bit) = 1000
+            Assert.Equal(10.0, .Larghezza(1, mm), 6)
+            For i As Integer = 0 To 1
+                .ObjectSelected = i
+                .GetObjSelected.Dimensione(bit) = New DimensioneObj(2000, 4000)
+                Assert.Equal(20.0, .Larghezza(i, mm), 6)
+                Assert.Equal(10.0, .Altezza(i, mm), 6)
+            Next
+            ' With the axis locked, a raster's corners lie on its centre line, in bits too.
+            Dim raster As DS4Raster = CType(.GetObjSelected, DS4Raster)
+            raster.BloccaAsse = True
+            Assert.All(raster.Angoli(bit).Concat(raster.AngoliAccelerazione(bit)), Sub(p) Assert.Equal(.PosizioneY(1, bit), p.Y, 6))
+            InBit(raster.AngoliAccelerazione(mm)(0).X, raster.AngoliAccelerazione(bit)(0).X)
         End With
     End Sub
 End Class

@@ -32,11 +32,25 @@ Public Class RegoleTests
         Dim quadrato() As DS4pointDouble = {New DS4pointDouble(0, 0), New DS4pointDouble(4, 0), New DS4pointDouble(4, 4), New DS4pointDouble(0, 4), New DS4pointDouble(0, 0)}
         Assert.True(InsidePolygon(quadrato, New DS4pointDouble(1, 3)))
         Assert.False(InsidePolygon(quadrato, New DS4pointDouble(5, 3)))
+        Dim triangolo() As DS4pointDouble = {New DS4pointDouble(0, 0), New DS4pointDouble(4, 0), New DS4pointDouble(0, 4)}
+        Assert.True(InsidePolygon(triangolo, New DS4pointDouble(1, 1)))
+        Assert.False(InsidePolygon(triangolo, New DS4pointDouble(3, 3)))
         Dim x As DS4pointDouble = IntersectSegment(New DS4pointDouble(0, 0), New DS4pointDouble(4, 4), New DS4pointDouble(0, 4), New DS4pointDouble(4, 0))
         Assert.Equal({2.0, 2.0}, {x.X, x.Y})
         Dim parallele As DS4pointDouble = IntersectSegment(New DS4pointDouble(0, 0), New DS4pointDouble(4, 0), New DS4pointDouble(0, 1), New DS4pointDouble(4, 1))
         Assert.Equal({0.0, 0.0}, {parallele.X, parallele.Y})
         Assert.Equal(5.0, DistanzaTraPunti(New DS4pointDouble(0, 0), New DS4pointDouble(3, 4)))
+    End Sub
+
+    <Fact>
+    Public Sub PassoDeiPixelConProporzioniBloccate()
+        ' From zero there is no ratio to keep: each pitch is set alone, then they move together.
+        Dim info As New ImageInfo
+        info.DistanzaVerticale = 0.1
+        info.DistanzaOrizzontale = 0.2
+        Assert.Equal(254.0, info.DPIVerticali, 6)
+        info.DistanzaVerticale = 0.2
+        Assert.Equal(0.4, info.DistanzaOrizzontale, 9)
     End Sub
 
     <Fact>

@@ -426,7 +426,6 @@ Partial Public NotInheritable Class DS4Core
     Property DefaultLaserOffDelay(ByVal Velocita As Double) As Integer
         Get
             DefaultLaserOffDelay = Round(_DefLaserOffDelay - ((Velocita - _DefLaserOffDelayVelocita) * _DefLaserOffDelayPendenza), 1, TipoArrotondamento.Matematico)
-            Return _DefLaserOffDelay
         End Get
         Set(ByVal Delay As Integer)
             _DefLaserOffDelayVelocita = Velocita
@@ -920,7 +919,7 @@ Partial Public NotInheritable Class DS4Core
             If [Stop] >= Start Then
                 valore = Round(([Stop] - Start) / (dimBufferCirc + 1) * 100, 1, TipoArrotondamento.Matematico)
             Else
-                valore = Round((dimBufferCirc - Start + [Stop]) / (dimBufferCirc + 1) * 100, 1, TipoArrotondamento.Matematico)
+                valore = Round((dimBufferCirc + 1 - Start + [Stop]) / (dimBufferCirc + 1) * 100, 1, TipoArrotondamento.Matematico)
             End If
             SetBarBufferCirc(valore)
             Threading.Thread.Sleep(50)
@@ -1098,6 +1097,7 @@ Partial Public NotInheritable Class DS4Core
         Dim Limit As Integer
         Select Case unita
             Case UnitaMisura.Bits
+                Limit = JumpLengthLimit
             Case UnitaMisura.Millimetri
                 Limit = mm2bitXY(JumpLengthLimit)
             Case UnitaMisura.Pixels

@@ -276,10 +276,10 @@ Partial Public NotInheritable Class DS4Core
         Dim CalFactor As Double
         ' Example: Velocita 100 and _Kmm2BitXY 500 give 100 * 500 / 1000000 = 0.05.
         CalFactor = Velocita * _Kmm2BitXY / 1000000
-        addComando("<set id='MotfCalFactor'>" & CalFactor.ToString & "</set>" & vbCr)
+        addComando("<set id='MotfCalFactor'>" & CalFactor.ToString(Globalization.CultureInfo.InvariantCulture) & "</set>" & vbCr)
         ' FieldOffset is sent in the caller's coordinates, without the inversion, rotation, gain
         ' or unit conversion that the JumpAbs below applies.
-        addComando("<set id='FieldOffset'>" & MOTFPuntoAttesa.X.ToString & "," & MOTFPuntoAttesa.Y.ToString & "</set>" & vbCr)
+        addComando("<set id='FieldOffset'>" & MOTFPuntoAttesa.X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & MOTFPuntoAttesa.Y.ToString(Globalization.CultureInfo.InvariantCulture) & "</set>" & vbCr)
         JumpAbs(MOTFPuntoAttesa, unita)
     End Sub
     Public Sub MOTFStart(Optional ByVal Segnale As TipoSegnale = TipoSegnale.FronteDiSalita)
@@ -404,7 +404,7 @@ Partial Public NotInheritable Class DS4Core
                                ByVal NewSignal As SegnaliInput)
 
         For I As Integer = 0 To _Input.Length - 1
-            If Signal = _Input(I).EC1000Signal Then
+            If Signal = _Input(I).Funzione Then
                 _Input(I).Funzione = NewSignal
                 Exit For
             End If

@@ -14,7 +14,15 @@ Public Class MarcaturaTests
     <Fact>
     Public Sub EseguiLayerEdEseguiOggetto()
         B.NuovoJobConDisegno()
-        Dim layer As String = B.Marca(Sub() B.Laser.EseguiLayer(0))
+        Dim layer As String
+        ' The off delay follows the pen's speed: 100 - (10000 - 1000 mm/s) x 0.01 = 10.
+        B.Laser.DefaultLaserOffPendenza = 0.01
+        Try
+            layer = B.Marca(Sub() B.Laser.EseguiLayer(0))
+        Finally
+            B.Laser.DefaultLaserOffPendenza = 0
+        End Try
+        Assert.Contains("<set id='LaserOffDelay'>10</set>", layer)
         Assert.Contains("<BeginJob/><ApplicationEvent>4,0</ApplicationEvent>", layer)
         Assert.DoesNotContain("<ApplicationEvent>2,0</ApplicationEvent>", layer)
         Assert.Contains("<JumpAbs>-2000,-1000,0</JumpAbs><MarkAbs>2000,-1000,0</MarkAbs>", layer)
@@ -38,12 +46,28 @@ Public Class MarcaturaTests
         Assert.Equal(Enumerable.Repeat("0", 10).Concat({"15", "14", "12", "10", "9", "7", "5", "3", "2", "0"}), potenze.Take(20))
         ' A list does not run across packets: it is closed and opened again in the next one.
         Assert.Contains("</JumpAndFireList></Data>", pacchetti)
+
+        ' A BMP read as it streams can be inverted too: its first row, grey levels 0 to 40, then
+        ' gets little power.
+        B.Laser.NuovoJob()
+        B.Laser.NuovoOggetto(B.Bmp8bit("inverti.bmp", 5, 3), TipoOggetto.BigRaster)
+        B.Laser.ObjectSelected = 0
+        CType(B.Laser.GetObjSelected, DS4Raster).InvertiColori = True
+        pacchetti = B.Marca(AddressOf B.Laser.EseguiJob)
+        Assert.Matches("'>(<Pt>[-\d]+,[-\d]+,0,[012]</Pt>){5}</JumpAndFireList>", pacchetti)
     End Sub
 
     <Fact>
     Public Sub EseguiOggettoMOTFPreparaIlMOTF()
         B.NuovoJobConDisegno()
-        Dim pacchetti As String = B.Marca(Sub() B.Laser.EseguiOggettoMOTF(0))
+        Dim pacchetti As String
+        ' The board reads a point as the decimal separator, whatever the machine's culture.
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("it-IT")
+        Try
+            pacchetti = B.Marca(Sub() B.Laser.EseguiOggettoMOTF(0))
+        Finally
+            Globalization.CultureInfo.DefaultThreadCurrentCulture = Nothing
+        End Try
         Assert.Contains("<set id='MotfMode'>1</set><set id='MotfDirection'>0</set><set id='MotfCalFactor'>0.6</set><set id='FieldOffset'>0,0</set><JumpAbs>0,0,0</JumpAbs><MotfEnable>0</MotfEnable><MotfEnable>1</MotfEnable><MotfWaitForCount>0</MotfWaitForCount><BeginJob/>", pacchetti)
         Assert.Contains("<EndJob/><MotfResetJump>0,0,0,3500</MotfResetJump>", pacchetti)
     End Sub

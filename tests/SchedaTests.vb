@@ -64,7 +64,12 @@ Public Class SchedaTests
             Environment.SetEnvironmentVariable("LECSESSION_INPUTS", Nothing)
             Assert.True(B.Laser.PowerSupply())
             Assert.Throws(Of Exception)(Function() B.Laser.GetDS4Input(CType(99, SegnaliInput)))
+            ' A function is renamed on the input that holds it.
+            B.Laser.SetDS4InputName(SegnaliInput.ShutterAperto, SegnaliInput.Nessuno)
+            Assert.Equal("Nessuno", B.Laser.GetDS4InputFunction(DS4EC1000InputSignal.UserIn3))
+            Assert.Equal("PowerSupplyGalvo", B.Laser.GetDS4InputFunction(DS4EC1000InputSignal.UserIn2))
         Finally
+            B.Laser.SetDS4InputName(SegnaliInput.Nessuno, SegnaliInput.ShutterAperto)
             Environment.SetEnvironmentVariable("LECSESSION_INPUTS", Nothing)
             B.Laser.StopRefreshIO()
         End Try

@@ -55,9 +55,9 @@ Partial Public NotInheritable Class DS4Core
 
         'Scrittura Grafica
         xmlconf.WriteStartElement("Grafica")
-        ' Name holds the colour's name, and FromName turns that name back into the colour on load.
-        ' FromName does not fail on a name it does not know; it returns a colour with all four
-        ' components zero.
+        ' Name holds the colour's name, or for a colour without one its ARGB value in hex digits;
+        ' ColoreDaNome turns either back into the colour on load. A name it does not know gives a
+        ' colour with all four components zero.
         xmlconf.WriteElementString("ColoreAssi", ColoreAssi.Name.ToString)
         xmlconf.WriteElementString("ColoreBboxObjSel", ColoreBboxObjSel.Name.ToString)
         xmlconf.WriteElementString("ColoreBboxObj", ColoreBboxObj.Name.ToString)
@@ -166,6 +166,7 @@ Partial Public NotInheritable Class DS4Core
         Dim PortNo As Integer
         ' Every node is visited here. A section's own loop then consumes everything up to its end
         ' tag, and the next Read moves past that tag.
+        Try
         Do While xmlconf.Read()
 
             Select Case xmlconf.NodeType
@@ -189,7 +190,7 @@ Partial Public NotInheritable Class DS4Core
                             ' passed over.
                             While Not (xmlconf.NodeType = XmlNodeType.EndElement And xmlconf.Name = "Connessione")
                                 xmlconf.Read()
-                                If xmlconf.NodeType = XmlNodeType.Element Then
+                                If xmlconf.NodeType = XmlNodeType.Element AndAlso Not xmlconf.IsEmptyElement Then
                                     Select Case xmlconf.Name
                                         Case "IPLocale"
 
@@ -207,8 +208,9 @@ Partial Public NotInheritable Class DS4Core
 
                                     ' This Read leaves the cursor on the child's end tag, so the
                                     ' While test meets a different name and only the section's own
-                                    ' end tag ends the loop. Each child must hold text: the two
-                                    ' Reads expect start tag, text and end tag in that order.
+                                    ' end tag ends the loop. The two Reads expect start tag, text and
+                                    ' end tag in that order, so an empty child, such as an unset
+                                    ' address, is passed over and its setting kept.
                                     xmlconf.Read()
                                 End If
 
@@ -284,16 +286,16 @@ Partial Public NotInheritable Class DS4Core
                                     Select Case xmlconf.Name
                                         Case "ColoreAssi"
                                             xmlconf.Read()
-                                            ColoreAssi = Color.FromName(xmlconf.Value)
+                                            ColoreAssi = ColoreDaNome(xmlconf.Value)
                                         Case "ColoreBboxObjSel"
                                             xmlconf.Read()
-                                            ColoreBboxObjSel = Color.FromName(xmlconf.Value)
+                                            ColoreBboxObjSel = ColoreDaNome(xmlconf.Value)
                                         Case "ColoreBboxObj"
                                             xmlconf.Read()
-                                            ColoreBboxObj = Color.FromName(xmlconf.Value)
+                                            ColoreBboxObj = ColoreDaNome(xmlconf.Value)
                                         Case "ColoreObjAngoli"
                                             xmlconf.Read()
-                                            ColoreObjAngoli = Color.FromName(xmlconf.Value)
+                                            ColoreObjAngoli = ColoreDaNome(xmlconf.Value)
                                         Case "Kmm2Pix"
                                             xmlconf.Read()
                                             Kmm2Pix = xmlconf.Value
@@ -577,10 +579,20 @@ Partial Public NotInheritable Class DS4Core
 
         Loop
 
-        ' This is reached only when the whole file has been read. The version check closes the
-        ' reader itself before throwing.
+        ' The reader is closed whether the whole file was read or a value failed. The version check
+        ' also closes it itself before throwing.
+        Finally
         xmlconf.Close()
+        End Try
     End Sub
+
+    Private Function ColoreDaNome(ByVal Nome As String) As Color
+        Dim argb As Integer
+        If Not Color.FromName(Nome).IsKnownColor AndAlso Integer.TryParse(Nome, Globalization.NumberStyles.HexNumber, Nothing, argb) Then
+            Return Color.FromArgb(argb)
+        End If
+        Return Color.FromName(Nome)
+    End Function
 
 #End Region
 

@@ -15,7 +15,8 @@ Public Class ConfigTests
         Dim config As String = Path.Combine(B.Cartella, "Config", "Config.xml")
         Dim originale As String = File.ReadAllText(config)
         Try
-            File.WriteAllText(config, originale.Replace("<IPLocale>127.0.0.1<", "<IPLocale>127.0.0.2<"))
+            ' The board's address is left unset, and is saved as an empty element.
+            File.WriteAllText(config, originale.Replace("<IPLocale>127.0.0.1<", "<IPLocale>127.0.0.2<").Replace("<IPScheda>127.0.0.1</IPScheda>", ""))
             Dim primo As New Global.DS4Core.DS4Core(New PictureBox)
             With primo
                 .LocalIP = "127.0.0.3"
@@ -31,12 +32,14 @@ Public Class ConfigTests
                 .DefaultVelocitaMark = New DS4Velocita(12, 34)
                 .InterlockConfig = 3
                 .ColoreAssi = Color.Green
+                .ColoreBboxObj = Color.FromArgb(255, 18, 52, 86)
                 .ModalitaStart = ModoStart.TriggerInizioLayer
                 .SaveConfig()
             End With
             Dim secondo As New Global.DS4Core.DS4Core(New PictureBox)
             With secondo
                 Assert.Equal("127.0.0.3", .LocalIP)
+                Assert.Null(.BoardIP)
                 Assert.Equal(6000UI, .BoardPort)
                 Assert.Equal(250.0, .Kmm2BitXY)
                 Assert.Equal(300.0, .DimensioneAreaLavoroXY)
@@ -54,6 +57,7 @@ Public Class ConfigTests
                 Assert.Equal(3, .InterlockConfig)
                 Assert.Equal(Color.Green.ToArgb, .ColoreAssi.ToArgb)
                 Assert.Equal(Color.Red.ToArgb, .ColoreBboxObjSel.ToArgb)
+                Assert.Equal(Color.FromArgb(255, 18, 52, 86).ToArgb, .ColoreBboxObj.ToArgb)
                 Assert.Equal(ModoStart.TriggerInizioLayer, .ModalitaStart)
                 Assert.Equal(TipoSegnale.FronteDiSalita, .TriggerDiStart)
                 Assert.Equal("FrigoSpento", .GetDS4InputFunction(DS4EC1000InputSignal.Interlock2))

@@ -275,6 +275,7 @@ Partial Public NotInheritable Class DS4Core
             Layers = Nothing
             Layers = New List(Of DS4Layer)
             xmlr = System.Xml.XmlReader.Create(percorso)
+            Try
             While xmlr.Read()
                 Select Case xmlr.NodeType
 
@@ -315,7 +316,9 @@ Partial Public NotInheritable Class DS4Core
                         End Select
                 End Select
             End While
+            Finally
             xmlr.Close()
+            End Try
             _LayerSelected = 0
             AggiornaListaLayer()
             AggiornaOggettiLayer()
@@ -344,11 +347,17 @@ Partial Public NotInheritable Class DS4Core
 
     End Sub
     Private Sub _salvaJob(path As Object)
-        _Wait("Salvataggio Job in corso")
-        JobToXML(path)
-        _FinishWait()
-        RefreshGraphics()
-        RaiseEvent SalvatoJOB(CStr(path))
+        Try
+            _Wait("Salvataggio Job in corso")
+            JobToXML(path)
+            _FinishWait()
+            RefreshGraphics()
+            RaiseEvent SalvatoJOB(CStr(path))
+        Catch ex As Exception
+            ' A failed save, such as a path without ".job", ends the wait and shows the error.
+            _FinishWait()
+            MsgBox(ex.Message)
+        End Try
     End Sub
 
     Public Sub JobToXML(ByVal path As Object)
@@ -452,6 +461,7 @@ Partial Public NotInheritable Class DS4Core
         End If
         _LayerSelected = Indice - 1
         xmlr = Xml.XmlReader.Create(percorso)
+        Try
         While xmlr.Read()
             Select Case xmlr.NodeType
 
@@ -476,11 +486,15 @@ Partial Public NotInheritable Class DS4Core
                     End Select
             End Select
         End While
+        Finally
+        ' Also after a failure, such as a file of another version, the reader is closed, the
+        ' objects already read are listed and the wait ends.
         xmlr.Close()
         AggiornaListaLayer()
         AggiornaOggettiLayer()
         _FinishWait()
         RefreshGraphics()
+        End Try
     End Sub
     Private Sub _SaveLayerSuFile(IndiceLayer As Integer, Path As String)
         Dim percorso As String

@@ -86,7 +86,7 @@ Partial Public NotInheritable Class DS4Core
             If DebugMode Then Console.WriteLine("Risposto: " & Risposta.ToString)
             _srvTCP.SendRemoteCommandResponse(Risposta & ",@")
         Catch ex As Exception
-            _srvTCP.SendRemoteCommandResponse(campi(0) & "," & campi(1) & "," & ex.Message.ToString & ",@")
+            _srvTCP.SendRemoteCommandResponse(String.Join(",", campi.Take(2)) & "," & ex.Message.ToString & ",@")
         End Try
     End Sub
     Private Enum VersioneProtocollo

@@ -72,10 +72,23 @@ Public Class JobTests
         File.WriteAllText(job, "<?xml version=""1.0""?><JOB Versione=""0.9"" NumeroLayers=""2""><Layer Nome=""A"" Numero=""1"" NumeroOggetti=""0"" /></JOB>")
         B.NuovoJobConDisegno()
         Dim nuovo As Boolean = False
+        Dim fine As Integer = 0
+        Dim h As Global.DS4Core.DS4Core.FinishWaitEventHandler = Sub() fine += 1
         AddHandler B.Laser.NewJOB, Sub() nuovo = True
-        B.Laser.CaricaJob(job, True)
-        Assert.True(nuovo)
-        Assert.Equal("", B.Laser.NomeObj(0))
-        Assert.Equal("Layer 1", B.Laser.NomeLayerSelected)
+        AddHandler B.Laser.FinishWait, h
+        Try
+            ' A load that fails ends its wait, as does a save that fails; both show the error.
+            Dim messaggi As Integer = B.Messaggi.Count
+            B.Laser.CaricaJob(job, True)
+            Assert.True(nuovo)
+            Assert.Equal(1, fine)
+            Assert.Equal("", B.Laser.NomeObj(0))
+            Assert.Equal("Layer 1", B.Laser.NomeLayerSelected)
+            B.Laser.SalvaJob(B.Percorso("vecchio.txt"), True)
+            Assert.Equal(2, fine)
+            Assert.Equal(messaggi + 2, B.Messaggi.Count)
+        Finally
+            RemoveHandler B.Laser.FinishWait, h
+        End Try
     End Sub
 End Class

@@ -61,6 +61,19 @@ Public Class RemotiTests
         Dim tm As Double = B.Laser.GetObjSelected.TM()
         Assert.True(tm > 0)
         Assert.Equal("5,3," & tm.ToString & ",@", risposta)
+
+        ' A layer file of another version is refused, and its wait ends.
+        Dim vecchio As String = Path.Combine(B.Cartella, "vecchio.lay")
+        File.WriteAllText(vecchio, "<?xml version=""1.0""?><JOB Versione=""0.9""><Layer NumeroOggetti=""0"" /></JOB>")
+        Dim fine As Integer = 0
+        Dim h As Global.DS4Core.DS4Core.FinishWaitEventHandler = Sub() fine += 1
+        AddHandler B.Laser.FinishWait, h
+        Try
+            Assert.StartsWith("8,3,La versione di questo Job", Invia("8,3,2," & vecchio & ",@"))
+            Assert.Equal(1, fine)
+        Finally
+            RemoveHandler B.Laser.FinishWait, h
+        End Try
     End Sub
 
     <Fact>

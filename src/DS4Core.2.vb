@@ -488,9 +488,13 @@ Partial Public NotInheritable Class DS4Core
             _FinishWait()
             RefreshGraphics()
         Else
+            RemoveHandler _pic.Paint, AddressOf _pic_Paint
             AddHandler _pic.Paint, AddressOf _pic_Paint
+            RemoveHandler _pic.MouseDown, AddressOf MouseDown
             AddHandler _pic.MouseDown, AddressOf MouseDown
+            RemoveHandler _pic.MouseMove, AddressOf MouseMove
             AddHandler _pic.MouseMove, AddressOf MouseMove
+            RemoveHandler _pic.MouseUp, AddressOf MouseUp
             AddHandler _pic.MouseUp, AddressOf MouseUp
             _FinishWait()
             RefreshGraphics()

@@ -102,7 +102,7 @@ Partial Public NotInheritable Class DS4Core
     End Sub
 
     Public Sub SpostaGiu()
-        If ObjectSelected < _Layers(_LayerSelected).ObjCount Then
+        If ObjectSelected < _Layers(_LayerSelected).ObjCount - 1 Then
             _Layers(_LayerSelected).SpostaObj(ObjectSelected, _Layers(_LayerSelected).ObjectSelected + 1)
             ObjectSelected = _Layers(_LayerSelected).ObjectSelected + 1
             AggiornaOggettiLayer()
@@ -410,11 +410,6 @@ Partial Public NotInheritable Class DS4Core
 
             Dim mmDist As DS4pointDouble = DistancePointClick.ToDS4pointDouble
 
-            ' A zero delta draws no preview at all.
-            If mmDist.X = 0 And mmDist.Y = 0 Then
-                Exit Sub
-            End If
-
 
             'l'oggetto è allineato con in coordinate assolute
             mmDist = RuotaPunto(mmDist, New DS4pointDouble(0, 0), Layers(_LayerSelected).GetObjSelected.Rotazione)
@@ -478,6 +473,10 @@ Partial Public NotInheritable Class DS4Core
             For i = 0 To 3
                 _AngResize(i) = RuotaPunto(_AngResize(i), Centro, -Layers(_LayerSelected).GetObjSelected.Rotazione)
             Next
+            ' A zero delta draws no preview at all, but leaves _AngResize turned back for MouseUp.
+            If DistancePointClick.X = 0 And DistancePointClick.Y = 0 Then
+                Exit Sub
+            End If
             e.Graphics.DrawPolygon(PenBBoxObjSelected, DS4pointDouble.ToArrayPoint(_AngResize))
         End If
 
@@ -506,7 +505,9 @@ Partial Public NotInheritable Class DS4Core
 
 
         e.Graphics.DrawString(DimensioneAreaLavoroXY.ToString & " mm", Font, PenAxis.Brush, CInt(-DimPix / 2), CInt(-DimPix / 2 - 15))
-        e.Graphics.FillRectangle(New Pen(ColoreSfondo).Brush, rett)
+        Dim PenSfondo As New Pen(ColoreSfondo)
+        e.Graphics.FillRectangle(PenSfondo.Brush, rett)
+        PenSfondo.Dispose()
         e.Graphics.DrawRectangle(PenAxis, rett)
 
         'AsseY
@@ -527,6 +528,7 @@ Partial Public NotInheritable Class DS4Core
             e.Graphics.DrawLine(PenAxis, 0 + PosizLatoAsseX, -5, 0 + PosizLatoAsseX, 5)
             e.Graphics.DrawLine(PenAxis, 0 - PosizLatoAsseX, -5, 0 - PosizLatoAsseX, 5)
         Next
+        Font.Dispose()
 
     End Sub
 
@@ -780,6 +782,7 @@ Partial Public NotInheritable Class DS4Core
 
                 If InsideObject(AngoliO, ClickPoint.ToDS4pointDouble) Then
                     IndiceObj = i
+                    i_bound = TipoViewBound.Nessuno
                     Dim a(3) As DS4pointDouble
                     a(0) = New DS4pointDouble
                     a(1) = New DS4pointDouble

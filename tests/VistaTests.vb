@@ -73,6 +73,36 @@ Public Class VistaMouseTests
     End Sub
 
     <Fact>
+    Public Sub ManiglieDiOggettiRuotatiOCoperti()
+        B.NuovoJobConDisegno()
+        Dim v As VistaDiProva = B.Vista
+        ' Turned by 180 degrees, the top-left handle shows at the bottom right: pressed and
+        ' released there with no drag, it leaves the drawing as it was.
+        B.Laser.Rotazione(0) = 180
+        v.Mouse("Down", MouseButtons.Left, 318, 311)
+        v.Immagine()
+        v.Mouse("Up", MouseButtons.Left, 318, 311)
+        Assert.Equal(20.0, B.Laser.Larghezza(0, mm), 6)
+        Assert.Equal(10.0, B.Laser.Altezza(0, mm), 6)
+        Assert.Equal(0.0, B.Laser.PosizioneX(0, mm), 6)
+        B.Laser.Rotazione(0) = 0
+        ' A picture over the drawing's top-left handle: a press there takes the picture, and a
+        ' drag moves it by 30 px = 20 mm.
+        B.Laser.NuovoOggetto(B.Immagine("sopra.png", 40, 40))
+        B.Laser.PosizioneX(1, mm) = -10
+        B.Laser.PosizioneY(1, mm) = 5
+        Dim larghezza As Double = B.Laser.Larghezza(1, mm)
+        v.Mouse("Down", MouseButtons.Left, 283, 290)
+        v.Mouse("Move", MouseButtons.Left, 313, 290)
+        v.Immagine()
+        v.Mouse("Up", MouseButtons.Left, 313, 290)
+        Assert.Equal(1, B.Laser.ObjectSelected)
+        Assert.Equal(10.0, B.Laser.PosizioneX(1, mm), 6)
+        Assert.Equal(larghezza, B.Laser.Larghezza(1, mm), 6)
+        Assert.Equal(20.0, B.Laser.Larghezza(0, mm), 6)
+    End Sub
+
+    <Fact>
     Public Sub PanZoomERicentra()
         B.Laser.NuovoJob()
         B.Laser.AnnullaZoom()

@@ -124,12 +124,12 @@ Public Class DS4Compiler
                 Try
                     Results = Compiler.CompileAssemblyFromSource(Parameters, SourceCode.ToString())
 
-                    If (Results.Errors.Count <> 0) Then
+                    If (Results.Errors.HasErrors) Then
                         For i As Integer = 0 To Results.Errors.Count - 1
                             Console.WriteLine("Errore: " & Results.Errors.Item(i).ErrorNumber.ToString & " , " & Results.Errors.Item(i).ErrorText)
                         Next
-                        ' With compile errors the script never runs; they are only written to
-                        ' the console.
+                        ' With compile errors the script never runs; they and any warnings are
+                        ' only written to the console.
                         Exit Sub
                     End If
 
@@ -152,7 +152,7 @@ Public Class DS4Compiler
                     ReturnVal = MyT.Invoke(A_Laser, args)
 
                 Catch ex As Exception
-                    MsgBox(ex.Message)
+                    MsgBox(If(ex.InnerException, ex).Message)
                 End Try
 
 

@@ -11,11 +11,10 @@ Public Class DS4Compiler
             Dim Parameters As New CompilerParameters()
             Dim Results As CompilerResults
 
-            Dim A_Laser = Nothing
+            Dim ScriptInstance = Nothing
             Dim AssemblyInstance As System.Reflection.Assembly
-            Dim MyT As System.Reflection.MethodInfo
-            Dim ReturnVal = Nothing
-            Dim MyType As Type
+            Dim ExecuteMethod As System.Reflection.MethodInfo
+            Dim ScriptType As Type
 
             Try
                 Parameters.ReferencedAssemblies.Add("system.dll")
@@ -61,18 +60,18 @@ Public Class DS4Compiler
                     AssemblyInstance = Results.CompiledAssembly
                     ' These names must match the Namespace, Class and Sub written into the
                     ' wrapper text.
-                    A_Laser = AssemblyInstance.CreateInstance("DS4Comp.DS4CompClass")
+                    ScriptInstance = AssemblyInstance.CreateInstance("DS4Comp.DS4CompClass")
 
                     'istanzio il tipo
-                    MyType = A_Laser.GetType()
-                    MyT = MyType.GetMethod("DS4CompExecute")
+                    ScriptType = ScriptInstance.GetType()
+                    ExecuteMethod = ScriptType.GetMethod("DS4CompExecute")
 
                     'passo gli argomenti
                     Dim args(0) As Object
                     args(0) = _Laser
 
                     'invoco il metodo
-                    ReturnVal = MyT.Invoke(A_Laser, args)
+                    ExecuteMethod.Invoke(ScriptInstance, args)
 
                 Catch ex As Exception
                     MsgBox(If(ex.InnerException, ex).Message)
@@ -94,18 +93,16 @@ Public Class DS4Compiler
     ''' </summary>
     Public Shared Function Compile(vbCode As String, _Laser As DS4Core) As CompilerResults
 
-        Dim Comp As New VBCodeProvider()
-        Dim Paran As New CompilerParameters()
-        Dim Res As CompilerResults = Nothing
-        Dim A_Laser = Nothing
-        Dim Ass = Nothing
+        Dim Compiler As New VBCodeProvider()
+        Dim Parameters As New CompilerParameters()
+        Dim Results As CompilerResults = Nothing
 
         Try
-            Paran.ReferencedAssemblies.Add("system.dll")
-            Paran.ReferencedAssemblies.Add("system.data.dll")
-            Paran.ReferencedAssemblies.Add("DS4Core.dll")
+            Parameters.ReferencedAssemblies.Add("system.dll")
+            Parameters.ReferencedAssemblies.Add("system.data.dll")
+            Parameters.ReferencedAssemblies.Add("DS4Core.dll")
 
-            Paran.GenerateInMemory = True
+            Parameters.GenerateInMemory = True
 
             Dim SourceCode As New StringBuilder("")
             SourceCode.Append("Imports System" & vbCrLf)
@@ -122,14 +119,14 @@ Public Class DS4Compiler
             SourceCode.Append("End Class " & vbCrLf)
             SourceCode.Append("End Namespace" & vbCrLf)
             Try
-                Res = Comp.CompileAssemblyFromSource(Paran, SourceCode.ToString())
+                Results = Compiler.CompileAssemblyFromSource(Parameters, SourceCode.ToString())
             Catch ex As Exception
                 MsgBox(ex.Message)
             End Try
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
-        Return Res
+        Return Results
 
     End Function
 

@@ -931,7 +931,7 @@ Partial Public NotInheritable Class DS4Core
         ' Bar updates are marshalled to the UI thread with Invoke, which waits until the UI thread
         ' runs them.
         If _Bar.InvokeRequired Then
-            Dim d As New SeBarBufferCircDelegate(AddressOf SetBarBufferCirc)
+            Dim d As New SetBarBufferCircDelegate(AddressOf SetBarBufferCirc)
             _Bar.Invoke(d, New Object() {value})
         Else
             _Bar.Value = value

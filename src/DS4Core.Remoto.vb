@@ -31,7 +31,7 @@ Partial Public NotInheritable Class DS4Core
     Public Delegate Sub InterlockIntervenutoEventHandler(ByVal Interlock As String)
     Public Delegate Sub AbortIntervenutoEventHandler()
     Public Delegate Sub UltimoTempoEsecuzioneEventHandler(ByVal Durata As TimeSpan)
-    Private Delegate Sub SeBarBufferCircDelegate(ByVal value As Integer)
+    Private Delegate Sub SetBarBufferCircDelegate(ByVal value As Integer)
     '-----------------------------
     ' ----------REMOTE TCP----------
 
@@ -47,8 +47,8 @@ Partial Public NotInheritable Class DS4Core
         _srvTCP.Disconnect()
     End Sub
     Private Sub SmistamentoComandiRemotiTCP(ByVal comando As String) Handles _srvTCP.RemoteCommandReceived 'smista i comandi inviati al LaserClient
-        Dim TeminatoreComando() As Char = {","c}
-        Dim campi() As String = comando.Split(TeminatoreComando)
+        Dim SeparatoreCampi() As Char = {","c}
+        Dim campi() As String = comando.Split(SeparatoreCampi)
         Dim Risposta As String = ""
         Try
             Select Case CInt(campi(1))

@@ -95,16 +95,16 @@ Partial Public NotInheritable Class DS4Core
 
     Public Sub SpostaSu()
         If ObjectSelected > 0 Then
-            _Layers(_LayerSelected).SpostaObj(ObjectSelected, _Layers(_LayerSelected).ObjectSelected - 1)
-            ObjectSelected = _Layers(_LayerSelected).ObjectSelected - 1
+            Layers(_LayerSelected).SpostaObj(ObjectSelected, Layers(_LayerSelected).ObjectSelected - 1)
+            ObjectSelected = Layers(_LayerSelected).ObjectSelected - 1
             AggiornaOggettiLayer()
         End If
     End Sub
 
     Public Sub SpostaGiu()
-        If ObjectSelected < _Layers(_LayerSelected).ObjCount - 1 Then
-            _Layers(_LayerSelected).SpostaObj(ObjectSelected, _Layers(_LayerSelected).ObjectSelected + 1)
-            ObjectSelected = _Layers(_LayerSelected).ObjectSelected + 1
+        If ObjectSelected < Layers(_LayerSelected).ObjCount - 1 Then
+            Layers(_LayerSelected).SpostaObj(ObjectSelected, Layers(_LayerSelected).ObjectSelected + 1)
+            ObjectSelected = Layers(_LayerSelected).ObjectSelected + 1
             AggiornaOggettiLayer()
         End If
     End Sub

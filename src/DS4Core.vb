@@ -152,7 +152,7 @@ Partial Public NotInheritable Class DS4Core
     ''' <summary>
     ''' There is no range check on the value. It is narrowed to Integer only when the login is made.
     ''' </summary>
-    Private _strBoardPort As UInteger 'Porta del server sul LECTOR
+    Private _BoardPort As UInteger 'Porta del server sul LECTOR
     Private _strUserName As String 'Username per parlare con il LECTOR
     Private _strPassword As String 'Password per parlare con il LECTOR
     Private _IsConnected As Boolean = False 'Dice se la connessione è attiva o meno
@@ -468,7 +468,7 @@ Partial Public NotInheritable Class DS4Core
                         ' CInt on the UInteger port throws OverflowException above
                         ' Integer.MaxValue. The outer Catch treats that like any other failure and
                         ' keeps retrying.
-                        res = _ECsession.loginSession(_strLocalAddress, _strBoardAddress, CInt(_strBoardPort), LEC_TIMEOUT)
+                        res = _ECsession.loginSession(_strLocalAddress, _strBoardAddress, CInt(_BoardPort), LEC_TIMEOUT)
                         If res = 0 Then
                             Exit Do
                         End If
@@ -602,10 +602,10 @@ Partial Public NotInheritable Class DS4Core
 
     Public Property BoardPort() As UInteger
         Get
-            Return _strBoardPort
+            Return _BoardPort
         End Get
         Set(ByVal value As UInteger)
-            _strBoardPort = value
+            _BoardPort = value
         End Set
     End Property
 

@@ -269,7 +269,7 @@ Public Class DS4Vector
         Call InitParamVector()
         With _laser
             Dim centro As DS4components.DS4pointDouble = Me.Centro(UnitaMisura.Millimetri)
-            Dim OldPoint, CurPoint As New DS4components.DS4pointDouble
+            Dim CurPoint As New DS4components.DS4pointDouble
             Dim Altezza As Double = Me(UnitaMisura.Millimetri)
             Dim LarghezzaOggetto As Double = Me.Larghezza(UnitaMisura.Millimetri)
             ' Example: loaded 100 mm wide and now 50 mm wide gives 0.5, so a point at x = 20 lands
@@ -277,7 +277,6 @@ Public Class DS4Vector
             Dim newscaleX As Double = LarghezzaOggetto / _dimensioneIniziale.Larghezza
             Dim newscaleY As Double = Altezza / _dimensioneIniziale.Altezza
             Dim AngoloRotazione As Double = Rotazione
-            Dim CurPen As Integer = 1
 
             ' PrimoJump is not reset between repetitions, so each pass after the first starts with
             ' the state left by the last SP.
@@ -285,9 +284,7 @@ Public Class DS4Vector
                 For i As Integer = 0 To _vect.Count - 1
 
                     Select Case _vect(i).TipoComando
-                        Case 0 'pu
-                            CurPoint.X = _vect(i).Punto.x
-                            CurPoint.Y = _vect(i).Punto.y
+                        Case DS4components.Comando.ComandiPLT.PenUp
                             CurPoint.X = centro.X + (_vect(i).Punto.x * newscaleX)
                             ' Y is added because laser Y grows upward; calcolaDraw subtracts it
                             ' for the screen.
@@ -296,11 +293,7 @@ Public Class DS4Vector
                             If PrimoJump Then
                                 .JumpAbs(CurPoint.X, CurPoint.Y, 0, UnitaMisura.Millimetri)
                             End If
-                            OldPoint.X = CurPoint.X
-                            OldPoint.Y = CurPoint.Y
-                        Case 1 'pd
-                            CurPoint.X = _vect(i).Punto.x
-                            CurPoint.Y = _vect(i).Punto.y
+                        Case DS4components.Comando.ComandiPLT.PenDown
                             CurPoint.X = centro.X + (_vect(i).Punto.x * newscaleX)
                             CurPoint.Y = centro.Y + (_vect(i).Punto.Y * newscaleY)
                             CurPoint = RuotaPunto(CurPoint, centro, AngoloRotazione)
@@ -309,9 +302,7 @@ Public Class DS4Vector
                             End If
 
 
-                            OldPoint.X = CurPoint.X
-                            OldPoint.Y = CurPoint.Y
-                        Case 2 'SP
+                        Case DS4components.Comando.ComandiPLT.SelectPen
                             ' Every SP pen number must exist in _Penne, since PennaDaNumero
                             ' returns Nothing otherwise. After an XML load these are the saved
                             ' pens.
@@ -337,11 +328,10 @@ Public Class DS4Vector
         With _laser
             .LaserTiming(100)
 
-            Dim Frequenza As Double = Me.Penna(0).Periodo
+            Dim Periodo As Double = Me.Penna(0).Periodo
             .JumpSpeed(_laser.DefaultVelocitaIngombro)
             Dim Angoli() As DS4components.DS4pointDouble
-            .LaserPulse(1, 0, Frequenza)
-            Angoli = Nothing
+            .LaserPulse(1, 0, Periodo)
             Angoli = Me.Angoli(UnitaMisura.Millimetri)
             For i As Integer = 0 To 3
                 .JumpAbs(Angoli(i).X, Angoli(i).Y, 0, UnitaMisura.Millimetri)
@@ -653,7 +643,7 @@ Public Class DS4Vector
 
         For i As Integer = 0 To _vect.Count - 1
             Select Case _vect(i).TipoComando
-                Case 0 'pu
+                Case DS4components.Comando.ComandiPLT.PenUp
                     old.X = Intersezione.X + (_vect(i).Punto.x * scaleX)
                     old.Y = Intersezione.Y - (_vect(i).Punto.Y * scaleY)
                     ' Rotation is negated and Y subtracted because screen Y grows downward.
@@ -667,14 +657,14 @@ Public Class DS4Vector
                     ' The pen is recorded only at a pen-up, so a pen change shows from the next
                     ' pen-up on. Draw pairs _vcpen(i) with _vc(i).
                     _vcpen.Add(cpen)
-                Case 1 'pd
+                Case DS4components.Comando.ComandiPLT.PenDown
                     cur.X = Intersezione.X + (_vect(i).Punto.X * scaleX)
                     cur.Y = Intersezione.Y - (_vect(i).Punto.Y * scaleY)
                     cur = RuotaPunto(cur, Intersezione, -Rotazione)
                     tmp.Add(cur.ToPoint)
                     old.X = cur.X
                     old.Y = cur.Y
-                Case 2 'SP
+                Case DS4components.Comando.ComandiPLT.SelectPen
                     With Me
                         If .PennaDaNumero(_vect(i).Punto).Abilitata Then
                             cpen = New Pen(.PennaDaNumero(_vect(i).Punto).Colore)
@@ -701,10 +691,8 @@ Public Class DS4Vector
         If IsNothing(_oldAng) Then
             calcolaDraw(Ang)
         Else
-            Dim CambiatoSomething As Boolean = False
             For i As Integer = 0 To Ang.Length - 1
                 If Ang(i).X <> _oldAng(i).X Or Ang(i).Y <> _oldAng(i).Y Then
-                    CambiatoSomething = True
                     calcolaDraw(Ang)
                     Exit For
                 End If
@@ -731,7 +719,6 @@ Public Class DS4Vector
         Dim Vector As New List(Of DS4components.Comando)
         Dim commands() As String
         Dim Items() As String
-        Dim ItemsMark() As String
         Dim tmp As New DS4components.Comando
         Dim cX, cY, X, Y As Double
         Dim line As String
@@ -741,10 +728,9 @@ Public Class DS4Vector
         Dim Trovato As Boolean
 
         Dim MarkState As Boolean = False
-        Dim PlotContet As String = My.Computer.FileSystem.ReadAllText(StrFile)
+        Dim PlotContent As String = My.Computer.FileSystem.ReadAllText(StrFile)
 
-        commands = PlotContet.Split(";")
-        ItemsMark = Nothing
+        commands = PlotContent.Split(";")
         For i = 0 To commands.Length - 1
             If commands(i).Contains("PU") Then 'PENUP
                 ' True here means the pen is up. A bare PA uses it to choose pen-up or pen-down
@@ -905,36 +891,35 @@ Public Class DS4Vector
             End With
 
         End If
-        Dim PosInMax, PosInMin, PosFinMax, PosFinMin As Double
-        ' PosInMax ends as the smallest X, PosInMin the largest X, PosFinMax the smallest Y and
-        ' PosFinMin the largest Y. Pen selections are skipped.
-        PosInMax = Double.MaxValue
-        PosFinMax = Double.MaxValue
-        PosInMin = Double.MinValue
-        PosFinMin = Double.MinValue
+        Dim MinX, MaxX, MinY, MaxY As Double
+        ' Pen selections are skipped.
+        MinX = Double.MaxValue
+        MinY = Double.MaxValue
+        MaxX = Double.MinValue
+        MaxY = Double.MinValue
         'calcolo del centro:
         For i = 0 To Base.Count - 1
             If Not Base(i).TipoComando = DS4components.Comando.ComandiPLT.SelectPen Then
                 X = Base(i).Punto.x
                 Y = Base(i).Punto.y
-                If X < PosInMax Then
-                    PosInMax = X
+                If X < MinX Then
+                    MinX = X
                 End If
-                If X > PosInMin Then
-                    PosInMin = X
+                If X > MaxX Then
+                    MaxX = X
                 End If
 
-                If Y < PosFinMax Then
-                    PosFinMax = Y
+                If Y < MinY Then
+                    MinY = Y
                 End If
-                If Y > PosFinMin Then
-                    PosFinMin = Y
+                If Y > MaxY Then
+                    MaxY = Y
                 End If
             End If
         Next
         ' Centre of the bounding box; e.g. X from 10 to 50 gives cX = 30, so x = 10 becomes -20.
-        cX = ((PosInMin - PosInMax) / 2) + PosInMax
-        cY = ((PosFinMin - PosFinMax) / 2) + PosFinMax
+        cX = ((MaxX - MinX) / 2) + MinX
+        cY = ((MaxY - MinY) / 2) + MinY
         Dim l2 As New List(Of DS4components.Comando)
 
         For i = 0 To Base.Count - 1
@@ -951,39 +936,39 @@ Public Class DS4Vector
         Next
 
         'Ora che ho il vettore centrato in 0 smisuro Larghezza e Altezza
-        PosInMax = Double.MaxValue
+        MinX = Double.MaxValue
         ' After centring, the extents are symmetric about 0, e.g. -20 to 20, so the sides equal
         ' those of the first pass.
-        PosFinMax = Double.MaxValue
-        PosInMin = Double.MinValue
-        PosFinMin = Double.MinValue
+        MinY = Double.MaxValue
+        MaxX = Double.MinValue
+        MaxY = Double.MinValue
         'calcolo del centro:
         For i = 0 To l2.Count - 1
             If Not l2(i).TipoComando = DS4components.Comando.ComandiPLT.SelectPen Then
                 X = l2(i).Punto.x
                 Y = l2(i).Punto.y
-                If X < PosInMax Then
-                    PosInMax = X
+                If X < MinX Then
+                    MinX = X
                 End If
-                If X > PosInMin Then
-                    PosInMin = X
+                If X > MaxX Then
+                    MaxX = X
                 End If
 
-                If Y < PosFinMax Then
-                    PosFinMax = Y
+                If Y < MinY Then
+                    MinY = Y
                 End If
-                If Y > PosFinMin Then
-                    PosFinMin = Y
+                If Y > MaxY Then
+                    MaxY = Y
                 End If
             End If
         Next
         ' The lock is off so both sides are set independently, then back on. These sides replace
         ' the size the constructor set.
         BloccaProporzioni = False
-        Altezza(UnitaMisura.Millimetri) = PosFinMin - PosFinMax
-        Larghezza(UnitaMisura.Millimetri) = PosInMin - PosInMax
+        Altezza(UnitaMisura.Millimetri) = MaxY - MinY
+        Larghezza(UnitaMisura.Millimetri) = MaxX - MinX
         ' Height first, then width. This is the scale reference for Execute and calcolaDraw.
-        _dimensioneIniziale = New DS4components.DimensioneObj(PosFinMin - PosFinMax, PosInMin - PosInMax)
+        _dimensioneIniziale = New DS4components.DimensioneObj(MaxY - MinY, MaxX - MinX)
         BloccaProporzioni = True
         'creo l'array delle penne
         ReDim _Penne(PenneUsate.Length - 1)
@@ -997,7 +982,6 @@ Public Class DS4Vector
         PenneUsate = Nothing
         commands = Nothing
         Items = Nothing
-        ItemsMark = Nothing
 
         Return l2
     End Function

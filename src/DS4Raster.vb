@@ -386,7 +386,6 @@ Partial Public Class DS4Raster
     ''' </summary>
     Private Sub EseguiModoNEW()
         With _laser
-            Dim Start As New DS4pointDouble(Posizione(UnitaMisura.Millimetri).X, Posizione(UnitaMisura.Millimetri).Y)
             Dim LaserStart As New DS4pointDouble(X(UnitaMisura.Millimetri, TipoCentro.TopLeft), Y(UnitaMisura.Millimetri, TipoCentro.TopLeft))
             Dim j As Integer
 
@@ -405,7 +404,6 @@ Partial Public Class DS4Raster
     ''' pixels are skipped.
     ''' </summary>
     Private Sub EseguiSaltaBianchiNew()
-        Dim Start As New DS4pointDouble(Posizione(UnitaMisura.Millimetri).X, Posizione(UnitaMisura.Millimetri).Y)
         Dim LaserStart As New DS4pointDouble(X(UnitaMisura.Millimetri, TipoCentro.TopLeft), Y(UnitaMisura.Millimetri, TipoCentro.TopLeft))
 
         Dim PixelGrey As Integer
@@ -514,7 +512,6 @@ Partial Public Class DS4Raster
     ''' </summary>
     Private Sub EseguiRasterLine(ByVal inizio As DS4pointDouble, ByRef i_X As Integer, ByVal i_Y As Integer)
         Dim cont As Boolean
-        Dim tempoestrazione As New TimeSpan
         Dim PixelGrey As Integer
         Dim p As DS4pointDouble = Nothing
         cont = True
@@ -564,8 +561,6 @@ Partial Public Class DS4Raster
     ''' </summary>
     Public Overrides Sub Ingombro()
         With _laser
-            Dim PStart As New DS4pointDouble(Posizione(UnitaMisura.Millimetri).X, Posizione(UnitaMisura.Millimetri).Y)
-            Dim LaserPstart As New DS4pointDouble(X(UnitaMisura.Millimetri, TipoCentro.TopLeft), Y(UnitaMisura.Millimetri, TipoCentro.TopLeft))
 
             .JumpSpeed(_laser.DefaultVelocitaIngombro)
 
@@ -978,8 +973,8 @@ Partial Public Class DS4Raster
         If Not IsNothing(_Image) Then
             Dim BloccaProp As Boolean
             Dim DistanceX, DistanceY As Double
-            Dim PX As Integer = Me.Larghezza(UnitaMisura.Millimetri) / (25.4 / DPIx)
-            Dim PY As Integer = Me.Altezza(UnitaMisura.Millimetri) / (25.4 / DPIy)
+            Dim PX As Integer = Me.Larghezza(UnitaMisura.Millimetri) / (Costanti.KPollice2mm / DPIx)
+            Dim PY As Integer = Me.Altezza(UnitaMisura.Millimetri) / (Costanti.KPollice2mm / DPIy)
             ' The pitch is recomputed from the rounded pixel count so the size stays exact.
             ' Example: 50 mm at 300 DPI gives 590.55, which becomes 591 pixels at a pitch of about
             ' 0.0846 mm.
@@ -1010,7 +1005,7 @@ Partial Public Class DS4Raster
             'Inserisco info su nuova immagine
             Dim Img As Drawing.Bitmap = New Drawing.Bitmap(PixelX, PixelY)
             ' Resolution in DPI comes from the pitch in millimetres: 0.1 mm gives 254 DPI.
-            Img.SetResolution(25.4 / DistanzaX, 25.4 / DistanzaY)
+            Img.SetResolution(Costanti.KPollice2mm / DistanzaX, Costanti.KPollice2mm / DistanzaY)
 
             'Ricostruisco immagine ridimensionata
             Dim ig As Drawing.Graphics = Drawing.Graphics.FromImage(Img)
@@ -1030,7 +1025,7 @@ Partial Public Class DS4Raster
         If _TipoRaster = DS4TipoRaster.Standard Then
             'Inserisco info su nuova immagine
             Dim nImg As Drawing.Bitmap = New Drawing.Bitmap(PixelX, PixelY)
-            nImg.SetResolution(25.4 / DistanzaX, 25.4 / DistanzaY)
+            nImg.SetResolution(Costanti.KPollice2mm / DistanzaX, Costanti.KPollice2mm / DistanzaY)
 
             'Ricostruisco immagine ridimensionata
             Dim ig As Drawing.Graphics = Drawing.Graphics.FromImage(nImg)
@@ -1263,14 +1258,14 @@ Partial Public Class DS4Raster
             Get
                 ' 1000 divided by pixels per metre gives millimetres per pixel: 11811 gives about
                 ' 0.0847 mm. A file that gives no resolution is read at 96 DPI.
-                If _header.vertical_resolution = 0 Then Return 25.4 / 96
+                If _header.vertical_resolution = 0 Then Return Costanti.KPollice2mm / 96
                 Return 1000 / _header.vertical_resolution
             End Get
         End Property
 
         Public ReadOnly Property DistanzaOrizzontale() As Double
             Get
-                If _header.horizontal_resolution = 0 Then Return 25.4 / 96
+                If _header.horizontal_resolution = 0 Then Return Costanti.KPollice2mm / 96
                 Return 1000 / _header.horizontal_resolution
             End Get
         End Property
@@ -1353,7 +1348,7 @@ Partial Public Class DS4Raster
         Private Function read_u16(ByVal br As BinaryReader) As UInt16
             Dim data As UInt16 = 0
             Dim buffer() As Byte = New Byte(0 To 1) {}
-            Dim bytes_read As Long = br.Read(buffer, 0, 2)
+            br.Read(buffer, 0, 2)
 
             data = BitConverter.ToUInt16(buffer, 0)
 
@@ -1363,7 +1358,7 @@ Partial Public Class DS4Raster
         Private Function read_u32(ByVal br As BinaryReader) As UInt64
             Dim data As UInt64 = 0
             Dim buffer() As Byte = New Byte(0 To 3) {}
-            Dim bytes_read As Long = br.Read(buffer, 0, 4)
+            br.Read(buffer, 0, 4)
 
             data = BitConverter.ToUInt32(buffer, 0)
 
@@ -1373,7 +1368,7 @@ Partial Public Class DS4Raster
         Private Function read_s32(ByVal br As BinaryReader) As Long
             Dim data As Long = 0
             Dim buffer() As Byte = New Byte(0 To 3) {}
-            Dim bytes_read As Long = br.Read(buffer, 0, 4)
+            br.Read(buffer, 0, 4)
 
             data = BitConverter.ToInt32(buffer, 0)
 

@@ -223,13 +223,13 @@ Public Class DS4components
    _PixelOrizzontali = Img.Width
    ' Converts the resolution to millimetres per pixel using 25.4 mm per inch. Example: 300 DPI
    ' gives about 0.0847 mm.
-   _DistanzaVerticale = 25.4 / Img.VerticalResolution
-   _DistanzaOrizzontale = 25.4 / Img.HorizontalResolution
+   _DistanzaVerticale = Costanti.KPollice2mm / Img.VerticalResolution
+   _DistanzaOrizzontale = Costanti.KPollice2mm / Img.HorizontalResolution
   End Sub
 
-  Public Sub New(ByVal PixelOrizzontali As Integer, ByVal PixelVerticali As Integer, ByVal DistanzaOrizzontale As Double, ByVal DIstanzaVerticale As Double)
+  Public Sub New(ByVal PixelOrizzontali As Integer, ByVal PixelVerticali As Integer, ByVal DistanzaOrizzontale As Double, ByVal DistanzaVerticale As Double)
    _BloccaProporzioni = True
-   _DistanzaVerticale = DIstanzaVerticale
+   _DistanzaVerticale = DistanzaVerticale
    _DistanzaOrizzontale = DistanzaOrizzontale
    _PixelOrizzontali = PixelOrizzontali
    _PixelVerticali = PixelVerticali
@@ -238,13 +238,13 @@ Public Class DS4components
 
   Public ReadOnly Property DPIOrizzontali() As Double
    Get
-    Return 25.4 / _DistanzaOrizzontale
+    Return Costanti.KPollice2mm / _DistanzaOrizzontale
    End Get
   End Property
 
   Public ReadOnly Property DPIVerticali() As Double
    Get
-    Return 25.4 / _DistanzaVerticale
+    Return Costanti.KPollice2mm / _DistanzaVerticale
    End Get
   End Property
 
@@ -641,13 +641,11 @@ Public Class DS4components
   End Property
 
   Function ToPoint() As Point
-   Dim Tmp As New Point(_x, _y)
-   Return Tmp
+   Return New Point(_x, _y)
   End Function
 
   Function ToPointf() As PointF
-   Dim Tmp As New PointF(_x, _y)
-   Return Tmp
+   Return New PointF(_x, _y)
   End Function
 
   Function ToDS4pointDouble() As DS4pointDouble
@@ -746,14 +744,12 @@ Public Class DS4components
   Function ToPoint() As Point
    ' CInt rounds halves to even (2.5 gives 2) and throws OverflowException outside the Integer
    ' range.
-   Dim Tmp As New Point(CInt(_x), CInt(_y))
-   Return Tmp
+   Return New Point(CInt(_x), CInt(_y))
   End Function
 
   Function ToPointF() As PointF
    ' The values narrow to Single, so precision can be lost.
-   Dim Tmp As New PointF(CSng(_x), CSng(_y))
-   Return Tmp
+   Return New PointF(CSng(_x), CSng(_y))
   End Function
 
   Function ToDS4pointInteger() As DS4pointInteger

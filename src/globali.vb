@@ -159,8 +159,7 @@ Public Module globali
     End Function
 
     Public Function GetFileIcon(ByVal Path As String) As Icon
-        Dim Result As Icon = SystemIcons.WinLogo
-        Return Result
+        Return SystemIcons.WinLogo
     End Function
     Public Sub ReadFromXML(ByVal pstrData As String, _
                            ByVal iElementSkipCount As Integer, _
@@ -169,19 +168,19 @@ Public Module globali
                            ByRef strOutString As String)
         strOutString = ""
         If pstrData.Length = 0 Then Exit Sub
-        Dim stingReader As New System.IO.StringReader(pstrData)
-        Dim objXML As New XmlTextReader(stingReader)
+        Dim stringReader As New System.IO.StringReader(pstrData)
+        Dim objXML As New XmlTextReader(stringReader)
         Dim boolContinue As Boolean = True
         Dim boolFound As Boolean = False
         Dim iElementCounter As Integer = 0
-        strOutString = ""
         While (boolContinue)
             Select Case objXML.NodeType
                 Case Xml.XmlNodeType.Element
                     ' il nome del tag corrisponde con quello cercato search tag
                     If (objXML.Name = strSearchElement) Then
                         ' verifica se il numero di tag deve essere sipped
-                        If Math.Max(Threading.Interlocked.Increment(iElementCounter), iElementCounter - 1) >= iElementSkipCount Then
+                        iElementCounter += 1
+                        If iElementCounter >= iElementSkipCount Then
                             boolFound = True
                             If strSearchAttribute Is Nothing Then
                             ElseIf (objXML.AttributeCount <> 0) Then
@@ -221,7 +220,7 @@ Public Module globali
             Case TipoArrotondamento.Eccesso : v = Math.Ceiling(v)
             Case TipoArrotondamento.Matematico : v = Math.Round(v)
         End Select
-        Return CDbl(v * arrotondamento)
+        Return v * arrotondamento
     End Function
     Public Function RoundInt(ByVal valore As Double, Optional ByVal direzione As TipoArrotondamento = TipoArrotondamento.Matematico) As Integer
         Dim v As Double = valore

@@ -310,7 +310,7 @@ Partial Public NotInheritable Class DS4Core
     Public Function SetInterlock(ByVal IntLock As Integer) As APIresponse
         If IsConnected() Then
             ' The mask is sent as uppercase hex with a 0x prefix. Example: 10 is sent as 0xA.
-            Dim msg As String = "<Data type='ServiceData' rev='1.1'> <Msg id='SetInterlockEnable'>0x" & Convert.ToString(IntLock, 16).ToString().ToUpper() & "</Msg> </Data>"
+            Dim msg As String = "<Data type='ServiceData' rev='1.1'> <Msg id='SetInterlockEnable'>0x" & Convert.ToString(IntLock, 16).ToUpper() & "</Msg> </Data>"
             Return _ECsession.sendPriorityData(msg, 5)
         End If
     End Function
@@ -419,7 +419,7 @@ Partial Public NotInheritable Class DS4Core
             If S.Funzione = Signal Then
                 B = S.EC1000Signal
                 If B >= 1 And B <= 4 Then
-                    addComando("<WriteDigital>" & B.ToString & "," & IIf(Value, "1", "0").ToString & "</WriteDigital>" & vbCr)
+                    addComando("<WriteDigital>" & B.ToString & "," & IIf(Value, "1", "0") & "</WriteDigital>" & vbCr)
                     ' The packet is closed after each write rather than left open for later
                     ' commands.
                     ClosePacchetto()
@@ -432,7 +432,7 @@ Partial Public NotInheritable Class DS4Core
         bit = CInt(Signal)
         ' Outputs outside 1..4 are ignored without error.
         If bit >= 1 And bit <= 4 Then
-            addComando("<WriteDigital>" & bit.ToString & "," & IIf(Value, "1", "0").ToString & "</WriteDigital>" & vbCr)
+            addComando("<WriteDigital>" & bit.ToString & "," & IIf(Value, "1", "0") & "</WriteDigital>" & vbCr)
             ClosePacchetto()
         End If
     End Sub

@@ -1,7 +1,7 @@
 Imports System.Io.Ports
 Imports System.Xml
 Imports System.Drawing
-Imports DS4components
+Imports DS4Core.DS4components
 Partial Public NotInheritable Class DS4Core
 
 #Region "File configurazione"
@@ -58,10 +58,10 @@ Partial Public NotInheritable Class DS4Core
         ' Name holds the colour's name, or for a colour without one its ARGB value in hex digits;
         ' ColoreDaNome turns either back into the colour on load. A name it does not know gives a
         ' colour with all four components zero.
-        xmlconf.WriteElementString("ColoreAssi", ColoreAssi.Name.ToString)
-        xmlconf.WriteElementString("ColoreBboxObjSel", ColoreBboxObjSel.Name.ToString)
-        xmlconf.WriteElementString("ColoreBboxObj", ColoreBboxObj.Name.ToString)
-        xmlconf.WriteElementString("ColoreObjAngoli", ColoreObjAngoli.Name.ToString)
+        xmlconf.WriteElementString("ColoreAssi", ColoreAssi.Name)
+        xmlconf.WriteElementString("ColoreBboxObjSel", ColoreBboxObjSel.Name)
+        xmlconf.WriteElementString("ColoreBboxObj", ColoreBboxObj.Name)
+        xmlconf.WriteElementString("ColoreObjAngoli", ColoreObjAngoli.Name)
         ' This is saved from the field _Kmm2Pix but loaded through the Kmm2Pix property. Kzoom and
         ' PassoAssi are loaded straight into their fields.
         xmlconf.WriteElementString("Kmm2Pix", _Kmm2Pix.ToString)

@@ -4,27 +4,6 @@ Imports System.Threading
 Imports DS4Core.DS4components
 Partial Public NotInheritable Class DS4Core
 
-#Region "Dichiarazioni"
-
-#Region "Event Definitions"
-
-#End Region
-
-#Region "Event Declarations"
-
-#End Region
-
-#End Region
-
-#Region "Variabili assegnate"
-
-#End Region
-
-#Region "aree di lavoro"
-    'Thread per la marcatura"
-
-#End Region
-
 #Region "Funzioni"
 
     ''' <summary>
@@ -208,7 +187,6 @@ Partial Public NotInheritable Class DS4Core
         End If
     End Function
     Private Function LayerInLimit(i_layer As Integer) As Boolean
-        Dim MezzoCampo As Double = DimensioneAreaLavoroXY / 2
         LayerInLimit = True
         For i_obj As Integer = 0 To Layers(i_layer).Oggetti.Count - 1
             ' Stops at the first object outside the field.
@@ -217,7 +195,6 @@ Partial Public NotInheritable Class DS4Core
 
     End Function
     Private Function JobInLimit() As Boolean
-        Dim MezzoCampo As Double = DimensioneAreaLavoroXY / 2
         JobInLimit = True
         For i_layer As Integer = 0 To Layers.Count - 1
             ' Stops at the first layer that has an object outside the field.
@@ -272,7 +249,6 @@ Partial Public NotInheritable Class DS4Core
             ' Nothing at this point.
             _CancellaJob()
             percorso = CType(Path, String)
-            Layers = Nothing
             Layers = New List(Of DS4Layer)
             xmlr = System.Xml.XmlReader.Create(percorso)
             Try
@@ -497,19 +473,17 @@ Partial Public NotInheritable Class DS4Core
         End Try
     End Sub
     Private Sub _SaveLayerSuFile(IndiceLayer As Integer, Path As String)
-        Dim percorso As String
         Dim xmlw As XmlWriter
         Dim j As Integer
 
-        percorso = Path
         Try
-            My.Computer.FileSystem.DeleteFile(percorso)
+            My.Computer.FileSystem.DeleteFile(Path)
         Catch ex As Exception
 
         End Try
 
 
-        xmlw = Xml.XmlWriter.Create(percorso)
+        xmlw = Xml.XmlWriter.Create(Path)
 
         'apertura documento
         xmlw.WriteStartDocument()
@@ -640,7 +614,6 @@ Partial Public NotInheritable Class DS4Core
     ''' </summary>
     Public ReadOnly Property GetObjSelected As DS4obj
         Get
-            Dim risultato As DS4obj = Nothing
             If Not IsNothing(Layers) Then
                 If Not IsNothing(Layers(_LayerSelected).Oggetti) Then
 
@@ -650,7 +623,7 @@ Partial Public NotInheritable Class DS4Core
                     End If
                 End If
             End If
-            Return risultato
+            Return Nothing
         End Get
     End Property
     Public Property ObjectSelected() As Integer
@@ -675,11 +648,10 @@ Partial Public NotInheritable Class DS4Core
     End Function
     Public Property NomeObj(indiceObj As Integer) As String
         Get
-            Dim risultato As String = ""
             If CheckIndexObj(indiceObj) Then
                 Return Layers(_LayerSelected).Oggetti(indiceObj).Nome
             End If
-            Return risultato
+            Return ""
         End Get
         Set(value As String)
             If CheckIndexObj(indiceObj) Then

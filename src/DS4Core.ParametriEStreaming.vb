@@ -705,8 +705,6 @@ Partial Public NotInheritable Class DS4Core
     Private Sub OnDataEvent(ByVal DataID As UInteger, ByVal ErrorCode As UInteger, ByVal Data As String) Handles _ECsession.OnDataEvent
         If DataID = 3 Then
             Dim tmp = ""
-            Dim xDoc As New XmlDocument
-            xDoc.CreateComment(Data)
 
             ReadFromXML(Data, 0, "DIO", "", tmp)
             ' DIO arrives as hex text, and the "&H" prefix makes CUInt parse it as hex.
@@ -948,7 +946,6 @@ Partial Public NotInheritable Class DS4Core
         thr_BarBufferCirc = New System.Threading.Thread(AddressOf _BarBufferCirc)
         thr_BarBufferCirc.IsBackground = True
         thr_BarBufferCirc.Start()
-        Exit Sub
     End Sub
 
     ''' <summary>

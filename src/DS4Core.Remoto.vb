@@ -10,7 +10,6 @@ Imports System.Runtime.InteropServices
 Imports System.Drawing.Printing
 
 Partial Public NotInheritable Class DS4Core
-    ' ----------EVENTS ----------
     Public Delegate Sub ModificatoObjSelEventHandler(ByVal indiceObj As Integer)
     Public Delegate Sub ModificataPosizioneXEventHandler(ByVal indiceObj As Integer)
     Public Delegate Sub ModificataPosizioneYEventHandler(ByVal indiceObj As Integer)
@@ -32,8 +31,6 @@ Partial Public NotInheritable Class DS4Core
     Public Delegate Sub AbortIntervenutoEventHandler()
     Public Delegate Sub UltimoTempoEsecuzioneEventHandler(ByVal Durata As TimeSpan)
     Private Delegate Sub SetBarBufferCircDelegate(ByVal value As Integer)
-    '-----------------------------
-    ' ----------REMOTE TCP----------
 
     Private Sub EnableRemoteTCP()
         Dim tmp As New System.Threading.Thread(AddressOf _EnableRemoteTCP)
@@ -57,14 +54,14 @@ Partial Public NotInheritable Class DS4Core
                     NuovoJob()
                     Risposta = campi(0) & "," & campi(1) 'echo comando
                 Case LaserEchoProtocol.CmdCode.CaricamentoJOB
-                    If DebugMode Then Console.WriteLine("Ricevuto Carica Job: " & campi(2).ToString)
+                    If DebugMode Then Console.WriteLine("Ricevuto Carica Job: " & campi(2))
                     CaricaJob(campi(2), True)
                     Risposta = campi(0) & "," & campi(1) 'echo comando
                 Case LaserEchoProtocol.CmdCode.AddLayer
-                    If DebugMode Then Console.WriteLine("Ricevuto Add Layer: " & campi(3).ToString)
+                    If DebugMode Then Console.WriteLine("Ricevuto Add Layer: " & campi(3))
                     campi(3) = campi(3).Replace("/"c, "\"c)
                     _addLayerDaFile(CInt(campi(2)), campi(3))
-                    Dim tempoEsecuzione As Double = CDbl(0)
+                    Dim tempoEsecuzione As Double = 0
                     For jj As Integer = 0 To Layers(_LayerSelected).ObjCount - 1
                         tempoEsecuzione += Layers(_LayerSelected).Oggetti(jj).TM
                     Next
@@ -83,10 +80,10 @@ Partial Public NotInheritable Class DS4Core
                 Case Else 'Comando non riconosciuto
                     Throw New Exception("Comando non trovato")
             End Select
-            If DebugMode Then Console.WriteLine("Risposto: " & Risposta.ToString)
+            If DebugMode Then Console.WriteLine("Risposto: " & Risposta)
             _srvTCP.SendRemoteCommandResponse(Risposta & ",@")
         Catch ex As Exception
-            _srvTCP.SendRemoteCommandResponse(String.Join(",", campi.Take(2)) & "," & ex.Message.ToString & ",@")
+            _srvTCP.SendRemoteCommandResponse(String.Join(",", campi.Take(2)) & "," & ex.Message & ",@")
         End Try
     End Sub
     Private Enum VersioneProtocollo

@@ -741,9 +741,8 @@ Partial Public NotInheritable Class DS4Core
     Private Function ClickOnObject(ByVal e As MouseEventArgs, Optional ByRef i_bound As TipoViewBound = TipoViewBound.Nessuno) As Integer
         Dim IndiceObj As Integer = -1
         Dim AngoliO() As DS4pointDouble
-        Dim sPosizMouse As Point = e.Location
         Dim Centro As DS4pointDouble
-        Dim ClickPoint As New DS4pointInteger(sPosizMouse.X, e.Location.Y)
+        Dim ClickPoint As New DS4pointInteger(e.Location.X, e.Location.Y)
 
         ' The same ShiftPlane translation that DrawAll applies to drawing is taken off here, so
         ' the click is compared in unpanned coordinates.

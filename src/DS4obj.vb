@@ -53,7 +53,7 @@ Public MustInherit Class DS4obj 'classe primitiva di un generico oggetto del JOB
             Return CUInt(_Ripetizioni)
         End Get
         Set(ByVal value As UInteger)
-            If value >= CUInt(0) Then
+            If value >= 0 Then
                 _Ripetizioni = CInt(value)
             Else
                 _Ripetizioni = 0

@@ -2,13 +2,13 @@ Imports System.Text
 
 Public Module Binary
     Public Sub ClearBit(ByRef _Byte, ByVal nBit)
-        Dim nByte As Integer = 2 ^ nBit
-        _Byte = _Byte And Not (nByte)
+        Dim Mask As Integer = 2 ^ nBit
+        _Byte = _Byte And Not (Mask)
     End Sub
 
     Public Function ReadBit(ByVal _Byte, ByVal nBit) As Boolean
-        Dim nByte As Integer = 2 ^ nBit
-        ReadBit = ((_Byte And nByte) > 0)
+        Dim Mask As Integer = 2 ^ nBit
+        ReadBit = ((_Byte And Mask) > 0)
     End Function
 
     ''' <summary>
@@ -16,24 +16,23 @@ Public Module Binary
     ''' (10110100), StartBit 2, nBit 3 gives mask 28 and result 5; nBit 0 gives 0.
     ''' </summary>
     Public Function ReadBits(ByVal _Byte, ByVal StartBit, ByVal nBit) As Integer
-        Dim MyByte As Long = 0
+        Dim Mask As Long = 0
         For n As Integer = StartBit To StartBit + nBit - 1
-            MyByte = MyByte Or CLng(2 ^ n)
+            Mask = Mask Or CLng(2 ^ n)
         Next
-        Dim val As Integer = (_Byte And MyByte) >> StartBit
-        Return val
+        Return (_Byte And Mask) >> StartBit
     End Function
 
     Public Sub SetBit(ByRef _Byte, ByVal nBit)
-        Dim nByte As Integer = 2 ^ nBit
-        _Byte = _Byte Or nByte
+        Dim Mask As Integer = 2 ^ nBit
+        _Byte = _Byte Or Mask
     End Sub
 
     Public Sub ToggleBit(ByRef MyByte, ByVal MyBit)
         ' Bit numbers here count from 1, unlike SetBit and ClearBit: MyBit 1 flips the value
         ' 1.
-        Dim nByte As Integer = 2 ^ (MyBit - 1)
-        MyByte = MyByte Xor nByte
+        Dim Mask As Integer = 2 ^ (MyBit - 1)
+        MyByte = MyByte Xor Mask
     End Sub
 
     Public Function ToBinary(ByVal Num As Decimal) As String
